@@ -86,7 +86,7 @@ Public Class AsciiFrameReader
     ByVal ValueDelimiter As Char) As Int16
         If Not isLicenseOk Then
             Return __ErrorCodes.ErrorLicense
-        ElseIf DataFlowDirection = 0 Or DataFlowDirection > __DATADIR.DataTransmit Then
+        ElseIf DataFlowDirection = 0 Or DataFlowDirection > __DATADIR.BIDIR Then
             Return __ErrorCodes.ErrorBadArgument
         End If
         dataframeDir = DataFlowDirection

@@ -6,6 +6,22 @@ Namespace SolreRio.CommInterface
         BIDIR
     End Enum
 
+    ''' <summary>
+    ''' Return codes of AsciiFrameReader.
+    ''' </summary>
+    Public Enum __ErrorCodes
+        NoError = 0
+        ErrorLicense
+        ErrorBadArgument
+        ErrorFrameParsing
+        ErrorPortAlreadyOpen
+        ErrorOpenPort
+    End Enum
+
+    Friend Class ErrorMessages
+        Friend Const LicenseError As String = "Missing License File!"
+    End Class
+
     Public Enum __REGTYPE
         COILS = 1
         REGISTERS

@@ -18,6 +18,18 @@ Namespace SolreRio.CommInterface
 
         Const InterfaceName As String = "KINTERFACE"
 
+        'Return codes; the errors are negative, since they also stand in for a reading
+        Public Const XERR_NOERR As Integer = 0
+        Public Const XERROR_GEN_EXCEPTION As Integer = -1
+        Public Const XERR_CONN_ALREADY_ESTABLISHED As Integer = -2
+        Public Const XERROR_BAD_INPUT_ARGS As Integer = -3
+        Public Const XERROR_DIG_IO_OUTOFRANGE As Integer = -4
+
+        'Packet tokens
+        Const SerialEndOfPacketToken As Char = ChrW(13)
+        Const NumberDataTagEnd As Char = ">"c
+        Const XCOM_Max As Integer = __CMDCODE.LAST
+
         'Encoder stuff
         Const EncoderTagStart As String = "ENC<"
         Const MaxEncodersSupported As Integer = 16
@@ -520,9 +532,9 @@ Namespace SolreRio.CommInterface
 
             'CASE RESPONSE
             Int32.TryParse(ExtractNextField(SrcFrame, slop), mynumthang)
-            If Short.TryParse(slop, CommandCode) Then
+            If [Enum].TryParse(slop, CommandCode) Then
                 Select Case CommandCode
-                    Case __CMDCODE.XCOM_SET
+                    Case __CMDCODE.DATAREQ
                         LoadingBuffer = True
                         DataPurgerCount = 0
                     Case Else
@@ -558,7 +570,7 @@ Namespace SolreRio.CommInterface
             'CHECK THE COMMAND RANGE
             If (CInt(Command) >= XCOM_Max) Then
                 'RETURN THE MAJOR ERROR
-                Return (XERR_BAD_INPUT_ARGS)
+                Return (XERROR_BAD_INPUT_ARGS)
             End If
 
             Dim FinalInteger As Integer = CInt(Command)

@@ -14,14 +14,24 @@ Partial Public Class KModbusSerial
     ''' <remarks></remarks>
     Private Enum __MBREQUESTTYPE
         ''' <summary>
-        ''' INVALID is the first member and so has the value 0; a default __REQUESTDINFO therefore
-        ''' has RequestType INVALID and zero counts.
+        ''' __NOREQUEST is the first member and so has the value 0; a default __REQUESTDINFO
+        ''' therefore has RequestType __NOREQUEST and zero counts.
         ''' </summary>
-        INVALID
-        READREGS
-        WRITEREGS
-        READCOILS
-        WRITECOILS
+        __NOREQUEST
+        __READMULTIPLEREGISTERS
+        __WRITEMULTIPLEREGISTERS
+        __READMULTIPLECOILS
+        __WRITEMULTIPLECOILS
+    End Enum
+
+    ''' <summary>
+    '''  The standard Modbus function codes that the requests use.
+    ''' </summary>
+    Private Enum __MBFUNCCODES As Byte
+        __ReadMultipleCoils = 1
+        __ReadMultipleRegisters = 3
+        __WriteMultipleCoils = 15
+        __WriteMultipleRegisters = 16
     End Enum
 
 #End Region

@@ -235,7 +235,7 @@ GetPendingRequests:
         'explicite requests will prevent execution of auto refresh...
         'auto refresh polling will happen at very low priority...
         If m_AutoRefreshSpecified = True Then
-            If m_AutoRefreshType = __REGTYPE.Holding_AnalogOutput Then
+            If m_AutoRefreshType = __REGTYPE.REGISTERS Then
                 'output register...HBA LBA RCOUNT01 RCOUNT02
                 With RecentRequest
                     .RequestType = __MBREQUESTTYPE.__READMULTIPLEREGISTERS
