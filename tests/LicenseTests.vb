@@ -4,11 +4,10 @@ Imports SolreRio.IPInterface
 Public Class LicenseTests
     <Fact>
     Public Sub ClassesBehindTheLicenceCheckConstructWithALicenceFilePath()
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "no-such-licence.lic")
-        Assert.Equal("KASCII", New AsciiFrameReader(path).ToString())
-        Assert.Equal("KDONGDO", New ClsDongDoAscii(path).ToString())
-        Assert.Equal("SolreRio", New KUDPClient(path).ToString())
-        Assert.NotNull(New ClsTCPClient(path))
-        Assert.NotNull(New KTCPServer(path))
+        Assert.Equal("KASCII", New AsciiFrameReader(LicenseFile).ToString())
+        Assert.Equal("KDONGDO", New ClsDongDoAscii(LicenseFile).ToString())
+        Assert.Equal("SolreRio", New KUDPClient(LicenseFile).ToString())
+        Assert.NotNull(New ClsTCPClient(LicenseFile))
+        Assert.NotNull(New KTCPServer(LicenseFile))
     End Sub
 End Class

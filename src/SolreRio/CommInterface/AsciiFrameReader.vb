@@ -297,7 +297,7 @@ Public Class AsciiFrameReader
                 completeFrame = readCache.Substring(0, frameEndIndex).Trim
                 ' Example: with cache "12;34" & vbCrLf & "56" and delimiter vbCrLf, the frame is
                 ' "12;34" and the cache keeps "56" for the next pass.
-                readCache = readCache.Substring(frameEndIndex + framelength, readCache.Length - frameEndIndex - framelength).Trim
+                readCache = readCache.Substring(frameEndIndex + framelength, readCache.Length - frameEndIndex - framelength).TrimStart
                 ' A frame shorter than the expected length is dropped, but it has already been
                 ' removed from the cache.
                 If completeFrame.Length >= _expectedframeLength Then

@@ -39,6 +39,8 @@ Public Class ClsDongDoAscii
     Function OpenPort(ByRef PortName As String, ByVal BaudRate As Long) As Integer
         If (Not m_bLicenseOK) Then Return 0
         If m_bIsConnected Then Return 4
+        ' The 0x83 end byte needs code page 1252, both for Chr(&H83) and for the port to read it.
+        Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
         m_SerialPort = New SerialPort
         Try
             With m_SerialPort
@@ -48,6 +50,7 @@ Public Class ClsDongDoAscii
                 .StopBits = 1
                 .DataBits = 8
                 .ReadBufferSize = 4096
+                .Encoding = Text.Encoding.GetEncoding(1252)
                 .WriteBufferSize = 1024
                 .Open()
                 m_bIsPortOpen = True
