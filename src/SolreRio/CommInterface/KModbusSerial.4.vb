@@ -84,10 +84,11 @@ Partial Public Class KModbusSerial
     '''  The Modbus function code for the message
     ''' </param>
     ''' <param name="DataArray">
-    '''  The array containing the data fields of the Modbus message.
+    '''  The array containing the data fields of the Modbus message, laid out from index 2 as they
+    '''  stand in the frame; indexes 0 and 1 are left for the address and function code.
     ''' </param>
     ''' <param name="DataArraySize">
-    '''  The number of bytes in DataArray to transmit
+    '''  The frame length before the CRC, counted from index 0
     ''' </param>
     ''' <param name="RequestArray">
     '''  The framed Modbus Request suitable for transmission.  Broken down by field, the array
@@ -113,25 +114,25 @@ Partial Public Class KModbusSerial
         ' Modbus serial addresses stop at 247; 0 (broadcast) passes this check.
         If SlaveAddress > 247 Then
             ReturnMe = -2
-        ElseIf (DataArraySize + 4) > 255 Then
+        ElseIf (DataArraySize + 2) > 255 Then
             ReturnMe = -1
         Else
-            ' RequestArray is not resized here, so it must hold at least DataArraySize + 4 bytes.
+            ' RequestArray is not resized here, so it must hold at least DataArraySize + 2 bytes.
             ' On either error return it is left untouched.
             RequestArray(0) = SlaveAddress
             RequestArray(1) = Fcode
-            For Count = 0 To DataArraySize - 1
-                RequestArray(Count + 2) = DataArray(Count)
+            For Count = 2 To DataArraySize - 1
+                RequestArray(Count) = DataArray(Count)
             Next
             ' A new two-byte array meets GetCRC's minimum size for its result.
             Dim CrcArray() As Byte = New Byte() {0, 0}
-            ' The CRC covers the address, function code and data, which is DataArraySize + 2
-            ' bytes. For example, 4 data bytes give a CRC over 6 bytes, stored at indices 6 and 7,
-            ' and a frame length of 8.
-            GetCRC(RequestArray, DataArraySize + 2, CrcArray)
-            RequestArray(DataArraySize + 2) = CrcArray(0)
-            RequestArray(DataArraySize + 3) = CrcArray(1)
-            ReturnMe = DataArraySize + 4
+            ' The CRC covers the address, function code and data, which is DataArraySize bytes.
+            ' For example, a DataArraySize of 6 gives a CRC over 6 bytes, stored at indices 6 and
+            ' 7, and a frame length of 8.
+            GetCRC(RequestArray, DataArraySize, CrcArray)
+            RequestArray(DataArraySize) = CrcArray(0)
+            RequestArray(DataArraySize + 1) = CrcArray(1)
+            ReturnMe = DataArraySize + 2
         End If
 
         Return ReturnMe
@@ -217,9 +218,9 @@ Partial Public Class KModbusSerial
         End While
 
         ' CRC(0) is the byte BuildRTURequestFrame places first after the data, CRC(1) the last
-        ' byte of the frame.
-        CRC(0) = nCRCLo
-        CRC(1) = nCRCHi
+        ' byte of the frame. With these tables nCRCHi holds the low-order byte, which goes first.
+        CRC(0) = nCRCHi
+        CRC(1) = nCRCLo
     End Sub
 #End Region
 

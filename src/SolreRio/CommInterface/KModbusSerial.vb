@@ -42,6 +42,108 @@ Partial Public Class KModbusSerial
     ' the port obj is required to be accessed both in read and write operations
     Private PortObj As SerialPort
     Private IsRunning As Boolean
+    ' each tick sends at most one pending request...
+    Private BaseTimer As Timers.Timer
+
+    ''' <summary>
+    ''' Master for the slave at RTUAddress. The read table holds ReadRegCount values from address
+    ''' ReadRegOffsetStart on, the write table WriteRegCount values from WriteRegOffsetStart on.
+    ''' </summary>
+    Public Sub New(ByVal RTUAddress As Int16, ByVal ReadRegOffsetStart As UInt16, ByVal ReadRegCount As UInt16, _
+                   ByVal WriteRegOffsetStart As UInt16, ByVal WriteRegCount As UInt16)
+        m_RTUAddress = RTUAddress
+        m_ReadRegOffsetStart = ReadRegOffsetStart
+        m_WriteRegOffsetStart = WriteRegOffsetStart
+        ReDim ReadRegisterContent(ReadRegCount)
+        ReDim WriteRegisterContent(WriteRegCount)
+        ' Modbus packs coils low bit first.
+        BitMask = New Byte() {1, 2, 4, 8, 16, 32, 64, 128}
+        ReDim auchCRCHi(255)
+        ReDim auchCRCLo(255)
+        InitializeMODBUS()
+        WriteRegisterLock = New Mutex
+        FlgResponseProcessed = True
+    End Sub
+
+    ''' <summary>
+    ''' Opens the port (8N1) and starts polling. Returns 1 when already open, 2 when the port cannot
+    ''' open, 0 on success.
+    ''' </summary>
+    Public Function OpenPort(ByRef PortName As String, ByVal BaudRate As Int64) As Int32
+        If IsRunning Then Return 1
+        PortObj = New SerialPort
+        Try
+            With PortObj
+                .PortName = PortName
+                .BaudRate = BaudRate
+                .Parity = Parity.None
+                .StopBits = StopBits.One
+                .DataBits = 8
+                .Open()
+            End With
+        Catch ex As Exception
+            Return 2
+        End Try
+        ' The flag must be True before the reader starts, or its loop exits at once.
+        IsRunning = True
+        Dim ResponseThread As New Thread(AddressOf ProcessResponse)
+        ResponseThread.IsBackground = True
+        ResponseThread.Start()
+        BaseTimer = New Timers.Timer(50)
+        AddHandler BaseTimer.Elapsed, AddressOf BaseTimer_Tick
+        BaseTimer.Start()
+        Return 0
+    End Function
+
+    Public Sub ClosePort()
+        IsRunning = False
+        Try
+            BaseTimer.Stop()
+            PortObj.Close()
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Queues a write of Values from StartAddress on; for coils a nonzero value sets the coil.
+    ''' </summary>
+    Public Sub WriteValues(ByVal RegType As __REGTYPE, ByVal StartAddress As UInt16, ByVal Values() As UInt16)
+        WriteRegisterLock.WaitOne()
+        For i As Int32 = 0 To Values.Length - 1
+            WriteRegisterContent(StartAddress - m_WriteRegOffsetStart + i) = Values(i)
+        Next
+        WriteReqRangeStart = StartAddress
+        WriteReqRangeEnd = StartAddress + Values.Length - 1
+        If RegType = __REGTYPE.COILS Then FlgWriteCoilsRequested = True Else FlgWriteRegistersRequested = True
+        WriteRegisterLock.ReleaseMutex()
+    End Sub
+
+    ''' <summary>
+    ''' Queues a read of Count values from StartAddress on. Coils are read from address 60000 on,
+    ''' and the coil at 60000 + n is held at n in the read table.
+    ''' </summary>
+    Public Sub RequestRead(ByVal RegType As __REGTYPE, ByVal StartAddress As UInt16, ByVal Count As UInt16)
+        ReadReqRangeStart = StartAddress
+        ReadReqRangeEnd = StartAddress + Count - 1
+        If RegType = __REGTYPE.COILS Then FlgReadCoilsRequested = True Else FlgReadRegistersRequested = True
+    End Sub
+
+    ''' <summary>
+    ''' While Enabled, reads Count values from StartAddress on whenever no other request is pending.
+    ''' </summary>
+    Public Sub SetAutoRefresh(ByVal Enabled As Boolean, ByVal RegType As __REGTYPE, ByVal StartAddress As UInt16, ByVal Count As UInt16)
+        m_AutoRefreshRangeStart = StartAddress
+        m_AutoRefreshRangeEnd = StartAddress + Count - 1
+        m_AutoRefreshType = RegType
+        m_AutoRefreshSpecified = Enabled
+    End Sub
+
+    ''' <summary>
+    ''' The value last read for Address: a register as read, a coil as &amp;HFFFF or 0.
+    ''' </summary>
+    Public Function GetValue(ByVal Address As UInt16) As UInt16
+        Return ReadRegisterContent(Address - m_ReadRegOffsetStart)
+    End Function
 
     ''' <summary>
     ''' Sends at most one request per tick, in fixed priority: register writes, coil writes,
@@ -147,7 +249,8 @@ GetPendingRequests:
             RTUFramebytes(5) = HBA  '0
             RTUFramebytes(6) = incomingData '  8 bytes follow...eg of 0026 0004 08 [start addr], [1 2 3 4] regs
 
-            Dim i As Int32 = m_WriteRegOffsetStart - WriteReqRangeStart
+            Dim i As Int32 = WriteReqRangeStart - m_WriteRegOffsetStart
+            Dim iEnd As Int32 = i + RegCntr
             For x As Int32 = 0 To incomingData - 1
                 LBA = &H0
                 For j As Integer = 0 To 7
@@ -155,7 +258,7 @@ GetPendingRequests:
                     If WriteRegisterContent(i) Then LBA = LBA Or BitMask(j)
 
                     i += 1
-                    If i >= RegCntr Then Exit For
+                    If i >= iEnd Then Exit For
                 Next
                 RTUFramebytes(x + 7) = LBA
 
@@ -311,7 +414,7 @@ PostPortRead:
                         For j As Int32 = 0 To Me.RecentRequest.DestinationRegCount - 1
                             ' Register data starts at byte 3, after address, function code and
                             ' byte count, two bytes per register.
-                            ReadRegisterContent((Me.m_ReadRegOffsetStart - Me.RecentRequest.DestinationRegStart) + j) = Me.Convert_Bytes_To_Int(RTUFrameBytes((j * 2) + 3), RTUFrameBytes((j * 2) + 4))
+                            ReadRegisterContent((Me.RecentRequest.DestinationRegStart - Me.m_ReadRegOffsetStart) + j) = Me.Convert_Bytes_To_Int(RTUFrameBytes((j * 2) + 3), RTUFrameBytes((j * 2) + 4))
                         Next
                     End If
                     ' Set even when the check fails, so a bad reply frees the line at once instead
@@ -323,6 +426,7 @@ PostPortRead:
 
                         Dim tByte As Byte
                         Dim j As Int32 = RecentRequest.DestinationRegStart - Me.m_ReadRegOffsetStart
+                        Dim jEnd As Int32 = j + Me.RecentRequest.DestinationRegCount
 
                         Dim byteCount As Int32 = RTUFrameBytes(2)
                         ' Clamps the device's declared byte count to what was actually received,
@@ -330,7 +434,7 @@ PostPortRead:
                         If byteCount > incomingData - 5 Then byteCount = incomingData - 5
 
                         For byteIdx As Int32 = 0 To byteCount - 1
-                            If j < 0 Or j >= ReadRegisterContent.GetUpperBound(0) Or j >= Me.RecentRequest.DestinationRegCount Then Exit For
+                            If j < 0 Or j >= ReadRegisterContent.GetUpperBound(0) Or j >= jEnd Then Exit For
                             tByte = RTUFrameBytes(3 + byteIdx)
                             For k As Int16 = 0 To 7
                                 If tByte And BitMask(k) Then
@@ -341,7 +445,7 @@ PostPortRead:
                                     ReadRegisterContent(j) = &H0
                                 End If
                                 j += 1
-                                If j >= ReadRegisterContent.GetUpperBound(0) Or j >= Me.RecentRequest.DestinationRegCount Then Exit For
+                                If j >= ReadRegisterContent.GetUpperBound(0) Or j >= jEnd Then Exit For
                             Next
                         Next
                     End If
