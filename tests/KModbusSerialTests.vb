@@ -168,10 +168,9 @@ Public Class KModbusSerialTests
         Using terminal As New PseudoTerminal()
             Dim master As KModbusSerial = OpenMaster(terminal)
             Registers(101) = 5
-            master.RequestRead(__REGTYPE.REGISTERS, 101, 1)
+            master.SetAutoRefresh(True, __REGTYPE.REGISTERS, 101, 1)
             Answer(terminal.Device, ReadRequest(terminal.Device), corrupt:=True)
-            master.RequestRead(__REGTYPE.REGISTERS, 101, 1)
-            ' The next request goes out only once the bad reply has been processed.
+            ' The next poll goes out only once the bad reply has been processed.
             Dim request As Byte() = ReadRequest(terminal.Device)
             Assert.Equal(0US, master.GetValue(101))
             Answer(terminal.Device, request)
@@ -181,16 +180,17 @@ Public Class KModbusSerialTests
     End Sub
 
     <Fact>
-    Public Sub SendsWritesBeforeReadsOneRequestAtATime()
+    Public Sub SendsWritesThenReadsThenAutoRefreshOneRequestAtATime()
         Using terminal As New PseudoTerminal()
             Dim master As KModbusSerial = OpenMaster(terminal)
-            master.RequestRead(__REGTYPE.REGISTERS, 100, 1)
+            master.SetAutoRefresh(True, __REGTYPE.REGISTERS, 100, 1)
             Dim first As Byte() = ReadRequest(terminal.Device)
             master.RequestRead(__REGTYPE.REGISTERS, 101, 2)
             master.WriteValues(__REGTYPE.REGISTERS, 12, {5US})
             Answer(terminal.Device, first)
             Assert.Equal(WithCrc(1, 16, 0, 12, 0, 1, 2, 0, 5), Serve(terminal.Device))
             Assert.Equal(WithCrc(1, 3, 0, 101, 0, 2), Serve(terminal.Device))
+            Assert.Equal(WithCrc(1, 3, 0, 100, 0, 1), Serve(terminal.Device))
             master.ClosePort()
         End Using
     End Sub

@@ -221,11 +221,12 @@ GetPendingRequests:
             Next
             WriteRegisterLock.ReleaseMutex()
             RTURequestCount = BuildRTURequestFrame(m_RTUAddress, __MBFUNCCODES.__WriteMultipleRegisters, RTUFramebytes, incomingData, UnitModBusData)
+            ' Cleared before the request goes out, so that a quick reply is not processed first.
+            FlgResponseProcessed = False
             If RTURequestCount > 0 Then
                 PortObj.Write(UnitModBusData, 0, RTURequestCount)
             End If
             PrevRequestPendingCntr = 0
-            FlgResponseProcessed = False
             FlgWriteRegistersRequested = False
             Exit Sub
             'POLLING IS COMPLETE
@@ -273,9 +274,9 @@ GetPendingRequests:
 
             ' Length is seven header bytes plus the packed coil bytes.
             RTURequestCount = BuildRTURequestFrame(m_RTUAddress, __MBFUNCCODES.__WriteMultipleCoils, RTUFramebytes, 7 + incomingData, UnitModBusData)
+            FlgResponseProcessed = False
             PortObj.Write(UnitModBusData, 0, RTURequestCount)
             PrevRequestPendingCntr = 0
-            FlgResponseProcessed = False
             FlgWriteCoilsRequested = False
             Exit Sub
             'polling is complete
@@ -298,9 +299,9 @@ GetPendingRequests:
             RTUFramebytes(5) = HBA
             ' Six bytes cover indexes 0 to 5, with start and count at 2 to 5.
             RTURequestCount = BuildRTURequestFrame(m_RTUAddress, __MBFUNCCODES.__ReadMultipleRegisters, RTUFramebytes, 6, UnitModBusData)
+            FlgResponseProcessed = False
             PortObj.Write(UnitModBusData, 0, RTURequestCount)
             PrevRequestPendingCntr = 0
-            FlgResponseProcessed = False
             FlgReadRegistersRequested = False
             Exit Sub
             'required polling completd
@@ -328,9 +329,9 @@ GetPendingRequests:
             RTUFramebytes(4) = LBA
             RTUFramebytes(5) = HBA
             RTURequestCount = BuildRTURequestFrame(m_RTUAddress, __MBFUNCCODES.__ReadMultipleCoils, RTUFramebytes, 6, UnitModBusData)
+            FlgResponseProcessed = False
             PortObj.Write(UnitModBusData, 0, RTURequestCount)
             PrevRequestPendingCntr = 0
-            FlgResponseProcessed = False
             FlgReadCoilsRequested = False
             Exit Sub
         End If
@@ -370,9 +371,9 @@ GetPendingRequests:
                 RTUFramebytes(5) = HBA
                 RTURequestCount = BuildRTURequestFrame(m_RTUAddress, __MBFUNCCODES.__ReadMultipleCoils, RTUFramebytes, 6, UnitModBusData)
             End If
+            FlgResponseProcessed = False
             PortObj.Write(UnitModBusData, 0, RTURequestCount)
             PrevRequestPendingCntr = 0
-            FlgResponseProcessed = False
         End If
 
 onExitProc:
