@@ -1,6 +1,10 @@
 Imports System.IO
 Imports System.Text
 
+' The classes under test poll from their own threads; run one test at a time so that their timing
+' does not depend on the other tests' threads.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Helpers for tests that play a device: waiting for a condition and exchanging bytes on the
 ''' device end of a pseudo-terminal.

@@ -72,7 +72,8 @@ Public Class KUDPClientTests
         Dim board As UdpClient = Nothing, port As Integer
         Dim client As KUDPClient = StartWithBoard(board, port)
         Send(board, port, "DIN<1001000000000001>APG<1.5,-2.25,3,4,5,6,7,8,9>TMP<21.5,22,23,24,25>ENC<100,200>ADC<0.5,0.6>MOD<50,60>" & vbCr)
-        Assert.True(WaitFor(Function() client.GetDigitalInput(16)))
+        ' The tags are taken in turn, TMP after DIN and APG.
+        Assert.True(WaitFor(Function() CSng(client.GetTemperatureValue(3)) = 24.0F))
         Assert.Equal({True, False, False, True, False, True, False},
                      {client.GetDigitalInput(1), client.GetDigitalInput(2), client.GetDigitalInput(3), client.GetDigitalInput(4), client.GetDigitalInput(15), client.GetDigitalInput(16), client.GetDigitalInput(17)})
         Assert.Equal({1.5F, -2.25F, 8.0F, -1.0F}, {CSng(client.GetAPGValue(0)), CSng(client.GetAPGValue(1)), CSng(client.GetAPGValue(7)), CSng(client.GetAPGValue(8))})
