@@ -57,8 +57,6 @@ Public Class AsciiFrameReaderTests
         Using terminal As New PseudoTerminal()
             Dim reader As AsciiFrameReader = OpenReader(terminal, 0)
             reader.ClosePort()
-            ' The reader thread stops on its next pass, 2 ms later.
-            Threading.Thread.Sleep(100)
             Assert.Equal(CInt(__ErrorCodes.NoError), reader.OpenPort(terminal.PortName, 19200, Parity.Even))
             WriteText(terminal.Device, "7;8;9" & vbCrLf)
             Assert.True(WaitFor(Function() reader.GetValue(2) = "9"))
@@ -74,6 +72,24 @@ Public Class AsciiFrameReaderTests
             Assert.Equal("SET;1" & vbCrLf, ReadText(terminal.Device, 7))
             reader.SendAsync("GET" & vbCrLf)
             Assert.Equal("GET" & vbCrLf, ReadText(terminal.Device, 5))
+            reader.ClosePort()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADeviceLostDuringAnAsyncWriteLeavesThePortToOpenAgain()
+        Dim terminal As New PseudoTerminal()
+        Dim reader As AsciiFrameReader = OpenReader(terminal, 0)
+        ' Nothing reads the device end, so the write is still pending when the device is lost.
+        reader.SendAsync(New String("x"c, 100000))
+        Threading.Thread.Sleep(200)
+        terminal.Dispose()
+        Threading.Thread.Sleep(200)
+        reader.ClosePort()
+        Using other As New PseudoTerminal()
+            Assert.Equal(CInt(__ErrorCodes.NoError), reader.OpenPort(other.PortName, 9600))
+            reader.SendAsync("GET" & vbCrLf)
+            Assert.Equal("GET" & vbCrLf, ReadText(other.Device, 5))
             reader.ClosePort()
         End Using
     End Sub

@@ -58,6 +58,42 @@ Public Class ClsDongDoAsciiTests
     End Sub
 
     <Fact>
+    Public Sub DropsThePartialFrameOfAPortOpenedMidStream()
+        Using terminal As New PseudoTerminal()
+            Dim reader As New ClsDongDoAscii(LicenseFile)
+            Assert.Equal(1, reader.OpenPort(terminal.PortName, 9600))
+            Dim valid As String = Frame(5, "00100", "00200", "00300", "00400", "00500", "00600", "00700", "00800")
+            WriteText(terminal.Device, "00700 00800 " & ChrW(&H83) & valid)
+            Assert.True(WaitFor(Function()
+                                    WriteText(terminal.Device, vbLf)
+                                    Return reader.GetLatestFullFrame() <> ""
+                                End Function))
+            Assert.Equal(valid.Substring(0, valid.Length - 1), reader.GetLatestFullFrame())
+            reader.ClosePort()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADeviceLostDuringWriteAsyncLeavesThePortToOpenAgain()
+        Dim terminal As New PseudoTerminal()
+        Dim reader As New ClsDongDoAscii(LicenseFile)
+        Assert.Equal(1, reader.OpenPort(terminal.PortName, 9600))
+        ' Nothing reads the device end, so the write is still pending when the device is lost.
+        reader.WriteAsync(New String("x"c, 100000))
+        Threading.Thread.Sleep(200)
+        terminal.Dispose()
+        Threading.Thread.Sleep(1200)
+        reader.ClosePort()
+        Using other As New PseudoTerminal()
+            Assert.Equal(1, reader.OpenPort(other.PortName, 9600))
+            ReadText(other.Device, 6)
+            reader.WriteAsync("ST" & vbCrLf)
+            Assert.Equal("ST" & vbCrLf, ReadText(other.Device, 4))
+            reader.ClosePort()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WriteAsyncSendsTextToTheDevice()
         Using terminal As New PseudoTerminal()
             Dim reader As New ClsDongDoAscii(LicenseFile)

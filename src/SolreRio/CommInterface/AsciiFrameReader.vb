@@ -165,11 +165,18 @@ Public Class AsciiFrameReader
     ''' </summary>
     ''' ---------------------------------------------------------------------------
     Public Sub ClosePort()
-        ' The flag is cleared first so that the reader loop stops on its next check.
+        ' The flag is cleared first so that the reader loop stops on its next check, and the
+        ' reader thread is waited for, so that it reads neither the closing port nor a port
+        ' opened right after.
         isInputCapturing = False
+        ReadWritethread?.Join()
         Try
-            comPort.DiscardInBuffer()
-            comPort.DiscardOutBuffer()
+            ' A lost device can fail the discards; the port is closed all the same.
+            Try
+                comPort.DiscardInBuffer()
+                comPort.DiscardOutBuffer()
+            Catch ex As Exception
+            End Try
             If comPort.IsOpen Then
                 comPort.Close()
             End If
@@ -239,7 +246,12 @@ Public Class AsciiFrameReader
                                                     ' threads may not run in the order they were
                                                     ' started.
                                                     retVal = portWriteMutex.WaitOne
-                                                    comPort.Write(dataToWrite)
+                                                    ' A port closed or lost meanwhile drops the
+                                                    ' write, and the mutex is still released.
+                                                    Try
+                                                        comPort.Write(dataToWrite)
+                                                    Catch ex As Exception
+                                                    End Try
                                                     portWriteMutex.ReleaseMutex()
                                                 End Sub)
             writethread.IsBackground = True
@@ -283,7 +295,13 @@ Public Class AsciiFrameReader
                 isInputCapturing = False
                 Exit While
             End If
-            readCache = String.Concat(readCache, comPort.ReadExisting)
+            ' A lost device makes the read throw; the loop then stops as for a closed port.
+            Try
+                readCache = String.Concat(readCache, comPort.ReadExisting)
+            Catch ex As Exception
+                isInputCapturing = False
+                Exit While
+            End Try
             ' In VB a string compared with Nothing equals the empty string, so this test means the
             ' cache holds at least one character.
             If readCache <> emptyString Then

@@ -69,12 +69,17 @@ Public Class ClsDongDoAscii
         Return 1
     End Function
     Sub ClosePort()
-        ' Clearing this flag first ends the read loop on its next pass. Errors during close are
-        ' ignored.
+        ' Clearing this flag first ends the read loop on its next pass, which is waited for, so
+        ' that the thread reads neither the closing port nor a port opened right after. A failed
+        ' discard does not keep the port from closing; other errors during close are ignored.
         m_bIsPortOpen = False
+        m_ReadThread?.Join()
         Try
-            m_SerialPort.DiscardInBuffer()
-            m_SerialPort.DiscardOutBuffer()
+            Try
+                m_SerialPort.DiscardInBuffer()
+                m_SerialPort.DiscardOutBuffer()
+            Catch ex As Exception
+            End Try
             If m_SerialPort.IsOpen Then
                 m_SerialPort.Close()
             End If
@@ -96,7 +101,12 @@ Public Class ClsDongDoAscii
         Dim sPartString As String, sFrame As String
         Dim iStx2posAsStartCRLF As Short
         Do While (m_bIsPortOpen)
-            sPartString = m_SerialPort.ReadExisting()
+            Try
+                sPartString = m_SerialPort.ReadExisting()
+            Catch ex As Exception
+                ' The port was lost; the loop ends as for a closed port.
+                Exit Do
+            End Try
             If (sPartString <> Nothing) Then
                 m_sBuffer &= sPartString
                 m_bHasQuestionMark = 0
@@ -108,8 +118,10 @@ Public Class ClsDongDoAscii
             End If
             iStx2posAsStartCRLF = m_sBuffer.IndexOf(Chr(&H83)) 'until the STX_2 char (0x83), eliminating the rest of the buffer until then
             ' IndexOf returns -1 until a 0x83 has arrived, so the loop keeps buffering and waits
-            ' 100 ms until a 0x83 shows up at index 51 or later.
+            ' 100 ms until a 0x83 shows up at index 51 or later. A 0x83 before index 51 ends a
+            ' partial frame, e.g. when the port was opened mid-stream, which is dropped with it.
             If (iStx2posAsStartCRLF < 51) Then
+                If (iStx2posAsStartCRLF >= 0) Then m_sBuffer = m_sBuffer.Substring(iStx2posAsStartCRLF + 1)
                 Thread.Sleep(100)
                 Continue Do
             End If
@@ -156,7 +168,12 @@ Public Class ClsDongDoAscii
         ' sent close together may go out in any order.
         Dim ThreadToSendI As New Thread(Sub()
                                             m_WaitMutex.WaitOne()
-                                            m_SerialPort.Write(sData2Write)
+                                            ' A port closed or lost meanwhile drops the write,
+                                            ' and the mutex is still released.
+                                            Try
+                                                m_SerialPort.Write(sData2Write)
+                                            Catch ex As Exception
+                                            End Try
                                             m_WaitMutex.ReleaseMutex()
                                         End Sub)
         ThreadToSendI.IsBackground = True
