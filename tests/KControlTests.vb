@@ -16,6 +16,18 @@ Public Class KControlTests
     End Sub
 
     <Fact>
+    Public Sub ReadsWhatTheDeviceSends()
+        Using terminal As New PseudoTerminal()
+            Dim motors As New KControl()
+            Assert.Equal(0, motors.OpenPort(terminal.PortName, 9600))
+            ' Left unread, the terminal holds far less than this, and the device's write would wait.
+            Dim replies As String = String.Concat(Enumerable.Repeat("M1 DONE" & vbCr, 3000))
+            Assert.True(Task.Run(Sub() WriteText(terminal.Device, replies)).Wait(5000))
+            motors.ClosePort()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MotorCommandsOutOfRangeSendNothing()
         Using terminal As New PseudoTerminal()
             Dim motors As New KControl()

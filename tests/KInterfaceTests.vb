@@ -13,8 +13,6 @@ Public Class KInterfaceTests
             Assert.Equal(KInterface.XERR_NOERR, board.OpenPort(terminal.PortName, 115200))
             Assert.Equal(KInterface.XERR_CONN_ALREADY_ESTABLISHED, board.OpenPort(terminal.PortName, 115200))
             board.ClosePort()
-            ' The reader thread stops on its next pass.
-            Threading.Thread.Sleep(100)
             Assert.Equal(KInterface.XERR_NOERR, board.OpenPort(terminal.PortName, 115200))
             board.ClosePort()
         End Using
@@ -29,7 +27,7 @@ Public Class KInterfaceTests
         Assert.Equal({bad, 0, 0, bad}, {board.GetCurrentProbeReading(0), board.GetCurrentProbeReading(1), board.GetCurrentProbeReading(32), board.GetCurrentProbeReading(33)})
         Assert.Equal({bad, 0, 0, bad}, {board.GetAPGValue(0), board.GetAPGValue(1), board.GetAPGValue(32), board.GetAPGValue(33)})
         Assert.Equal({bad, 0, 0, bad}, {board.GetADCValue(0), board.GetADCValue(1), board.GetADCValue(64), board.GetADCValue(65)})
-        Assert.Equal({0, 0, bad}, {board.GetTemperatureValue(0), board.GetTemperatureValue(31), board.GetTemperatureValue(32)})
+        Assert.Equal({bad, 0, 0, bad}, {board.GetTemperatureValue(-1), board.GetTemperatureValue(0), board.GetTemperatureValue(31), board.GetTemperatureValue(32)})
         Assert.Equal({CLng(bad), 0, 0, CLng(bad)}, {board.GetCurrentEncoderReading(0), board.GetCurrentEncoderReading(1), board.GetCurrentEncoderReading(16), board.GetCurrentEncoderReading(17)})
         Assert.False(board.GetDigitalInput(0) Or board.GetDigitalInput(65) Or board.GetFootswitchInput(0) Or board.GetFootswitchInput(7))
         Assert.Equal(KInterface.XERROR_BAD_INPUT_ARGS, board.SendCommand(__CMDCODE.LAST))

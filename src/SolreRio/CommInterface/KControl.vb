@@ -54,9 +54,10 @@ Namespace SolreRio.CommInterface
                 End Try
             End With
 
+            ' The timer reads the received text into the buffer that the reader thread splits.
             With BaseTimer
                 .Interval = 100
-                .Enabled = False
+                .Enabled = True
             End With
 
             Return 0
@@ -66,10 +67,14 @@ Namespace SolreRio.CommInterface
             ' Clearing the flag ends the read loop at its next check.
             BaseTimer.Enabled = False
             Me._threadStarted = False
-            ' Any exception here is swallowed; serialPortOpen then stays True.
+            ' A failed discard, as after the device was unplugged, does not keep the port from
+            ' closing. Any other exception here is swallowed; serialPortOpen then stays True.
             Try
-                _serialPort.DiscardInBuffer()
-                _serialPort.DiscardOutBuffer()
+                Try
+                    _serialPort.DiscardInBuffer()
+                    _serialPort.DiscardOutBuffer()
+                Catch ex As Exception
+                End Try
                 If _serialPort.IsOpen = True Then
                     _serialPort.Close()
                 End If
@@ -127,18 +132,19 @@ Namespace SolreRio.CommInterface
                 If Me._rcvString <> Nothing Then
                     l_LocIndex = Me._rcvString.IndexOf(vbCr)
                 Else
-                    l_LocIndex = 0
+                    l_LocIndex = -1
 
                 End If
 
-                If l_LocIndex > 0 Then
+                ' A carriage return at index 0 ends an empty line, which is consumed too.
+                If l_LocIndex >= 0 Then
 
                     Dim l_CopyString As String
 
-                    ' Trim drops a following line feed, so "AB" & vbCr & vbLf & "CD" yields "AB"
-                    ' and leaves "CD".
+                    ' TrimStart drops a following line feed, so "AB" & vbCr & vbLf & "CD" yields
+                    ' "AB" and leaves "CD", and keeps the carriage return that ends the next line.
                     l_CopyString = Me._rcvString.Substring(0, l_LocIndex).Trim()
-                    Me._rcvString = Me._rcvString.Substring(l_LocIndex + 1, Me._rcvString.Length - l_LocIndex - 1).Trim()
+                    Me._rcvString = Me._rcvString.Substring(l_LocIndex + 1, Me._rcvString.Length - l_LocIndex - 1).TrimStart()
                     ' Released before handling the line, so the timer can keep appending.
                     Me._syncLock.ReleaseMutex()
 

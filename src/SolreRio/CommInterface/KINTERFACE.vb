@@ -250,8 +250,10 @@ Namespace SolreRio.CommInterface
         End Function
 
         Public Sub ClosePort()
-            'Set the serial talking flag false,
+            'Set the serial talking flag false, AND WAIT FOR THE LISTENING THREAD TO STOP SO THAT IT
+            'READS NEITHER THE CLOSING PORT NOR ONE OPENED RIGHT AFTER
             ListenToComPort = False
+            SerialTalker?.Join()
 
             'TERMINATE THE BASE TIMER
             BaseTimer.Stop()
@@ -260,9 +262,12 @@ Namespace SolreRio.CommInterface
                 'Alters flag to show that the port is closed
                 ComPortOK = False
 
-                'DISPOSE BUFFERS OF THE SERIAL PORT
-                mySerialPort.DiscardInBuffer()
-                mySerialPort.DiscardOutBuffer()
+                'DISPOSE BUFFERS OF THE SERIAL PORT; A LOST DEVICE CAN FAIL THIS, THE PORT IS CLOSED ANYWAY
+                Try
+                    mySerialPort.DiscardInBuffer()
+                    mySerialPort.DiscardOutBuffer()
+                Catch myException As Exception
+                End Try
 
                 'Actual CloseUp of the port and disposal
                 If mySerialPort.IsOpen = True Then
@@ -309,7 +314,10 @@ Namespace SolreRio.CommInterface
 
             'GET EXCLUSIVE LOCK ON THE ENTIRE ARRAY
             ProbesMutex.WaitOne()
-            Array.Copy(MainCaptureBuffer, DestArray, LastCaptureSampleIndex)
+            'COPY THE CAPTURED SAMPLES OF EACH CHANNEL ROW INTO THE SAME ROW OF THE DESTINATION
+            For Channel As Integer = 0 To MainCaptureBuffer.GetUpperBound(0)
+                Array.Copy(MainCaptureBuffer, Channel * MAINARRAY_RECORDS, DestArray, Channel * DestArray.GetLength(1), LastCaptureSampleIndex)
+            Next
             ProbesMutex.ReleaseMutex()
 
             'FINALLY WE NEED TO RETURN THE LAST CAPTURED SAMPLE INDEX
@@ -402,7 +410,7 @@ Namespace SolreRio.CommInterface
             'GET THE VALUE OF THE ENCODER FROM THE ENCODER ARRAY
             EncoderMutex.WaitOne()
 
-            Dim PeripheralEncoderValue As Single
+            Dim PeripheralEncoderValue As Long
             PeripheralEncoderValue = EncoderValues(EncChannelNumber - 1)
 
             'RELEASE AND RETURN
@@ -506,7 +514,7 @@ Namespace SolreRio.CommInterface
         'TEMPERATURE SENSOR HERE
         Function GetTemperatureValue(ByVal ChannelNumber As Short) As Single
             'MAKE SURE THAT YOU ARE NOT TRYING TO GET A VALUE THAT DOESN'T EXIST
-            If ChannelNumber >= MaxTMPSupported Then
+            If ChannelNumber < 0 Or ChannelNumber >= MaxTMPSupported Then
                 Return (XERROR_BAD_INPUT_ARGS)
             End If
 
@@ -579,7 +587,7 @@ Namespace SolreRio.CommInterface
             'THERE IS DEFINITELY A SEND COMMAND STRING
             SerialPortInterfaceFlag = True
 
-            Return (XERROR_GEN_EXCEPTION)
+            Return (XERR_NOERR)
         End Function
 
 #End Region
@@ -867,6 +875,9 @@ Namespace SolreRio.CommInterface
                 Exit Sub
             End If
 
+            'THE CAPTURE ARRAY IS LOCKED WHILE ITS SAMPLES ARE STORED
+            ProbesMutex.WaitOne()
+
             While SrcString <> Nothing
                 'Get the next value
                 captureBufferParamValue = SrcString.Substring(0, 2)
@@ -899,8 +910,8 @@ Namespace SolreRio.CommInterface
                 CaptureON = False
             End If
 
-            'THE SECOND FRAME IN THE SAME PACKET
-            If SecondFrame IsNot Nothing AndAlso SecondFrame <> Nothing Then
+            'THE SECOND FRAME IN THE SAME PACKET, TAKEN LIKE THE FIRST ONLY WHEN ITS LENGTH IS EVEN
+            If SecondFrame IsNot Nothing AndAlso SecondFrame <> Nothing AndAlso SecondFrame.Length Mod 2 = 0 Then
                 index = 0
                 SrcString = SecondFrame
                 While SrcString <> Nothing
@@ -930,6 +941,7 @@ Namespace SolreRio.CommInterface
                     CaptureON = False
                 End If
             End If
+            ProbesMutex.ReleaseMutex()
         End Sub
 
         Private Sub GetProbeData(ByVal SrcString As String)
@@ -969,14 +981,14 @@ Namespace SolreRio.CommInterface
                 ActiveProbeCount = ProbeUpdateSizes(0)
             End If
 
-            ProbesMutex.ReleaseMutex()
-
-            'STORE THE PROBE VALUES IN THE CAPTURE ARRAY
+            'STORE THE PROBE VALUES IN THE CAPTURE ARRAY, WHICH HAS A ROW FOR EACH OF ITS FIRST PROBES ONLY,
+            'BEFORE RELEASING, SO THAT A COPY OF THE ARRAY NEVER SEES A SAMPLE HALF STORED
             If CaptureON And LoadingBuffer = False Then
-                For rowChannel As Short = 0 To index - 1
+                Dim CaptureRows As Integer = MainCaptureBuffer.GetLength(0)
+                For rowChannel As Short = 0 To Math.Min(index, CaptureRows) - 1
                     MainCaptureBuffer(rowChannel, LastCaptureSampleIndex) = ProbeValues(rowChannel)
                 Next
-                For rowChannel As Short = index To ActiveProbeCount - 1
+                For rowChannel As Short = index To Math.Min(ActiveProbeCount, CaptureRows) - 1
                     MainCaptureBuffer(rowChannel, LastCaptureSampleIndex) = ProbeValues(rowChannel)
                 Next
 
@@ -985,6 +997,8 @@ Namespace SolreRio.CommInterface
                     CaptureON = False
                 End If
             End If
+
+            ProbesMutex.ReleaseMutex()
         End Sub
 
         Private Sub GetAirGaugeData(ByVal SrcString As String)
@@ -1024,14 +1038,14 @@ Namespace SolreRio.CommInterface
                 ActiveAirGaugeCount = APGUpdateSizes(0)
             End If
 
-            AirGaugeMutex.ReleaseMutex()
-
-            'STORE THE GAUGE VALUES IN THE INTEGER CAPTURE ARRAY
+            'STORE THE GAUGE VALUES IN THE INTEGER CAPTURE ARRAY, WHICH HAS A ROW FOR EACH OF ITS FIRST GAUGES
+            'ONLY, BEFORE RELEASING, SO THAT A COPY OF THE ARRAY NEVER SEES A SAMPLE HALF STORED
             If CaptureON Then
-                For rowChannel As Short = 0 To index - 1
+                Dim CaptureRows As Integer = MainCaptureBufferINT.GetLength(0)
+                For rowChannel As Short = 0 To Math.Min(index, CaptureRows) - 1
                     MainCaptureBufferINT(rowChannel, MinLastCaptureSampleIndex) = CInt(APGValues(rowChannel))
                 Next
-                For rowChannel As Short = index To ActiveAirGaugeCount - 1
+                For rowChannel As Short = index To Math.Min(ActiveAirGaugeCount, CaptureRows) - 1
                     MainCaptureBufferINT(rowChannel, MinLastCaptureSampleIndex) = CInt(APGValues(rowChannel))
                 Next
 
@@ -1040,6 +1054,8 @@ Namespace SolreRio.CommInterface
                     CaptureON = False
                 End If
             End If
+
+            AirGaugeMutex.ReleaseMutex()
 
         End Sub
 
