@@ -180,6 +180,23 @@ Public Class KModbusSerialTests
     End Sub
 
     <Fact>
+    Public Sub DropsALateRepeatOfAReplyBeforeTheNextRequest()
+        Using terminal As New PseudoTerminal()
+            Dim master As KModbusSerial = OpenMaster(terminal)
+            master.WriteValues(__REGTYPE.REGISTERS, 12, {1US})
+            Dim write As Byte() = ReadRequest(terminal.Device)
+            Answer(terminal.Device, write)
+            ' The same reply comes again, late; the next reply must still be read from its first byte.
+            Answer(terminal.Device, write)
+            Registers(101) = 5
+            master.RequestRead(__REGTYPE.REGISTERS, 101, 1)
+            Assert.Equal(WithCrc(1, 3, 0, 101, 0, 1), Serve(terminal.Device))
+            Assert.True(WaitFor(Function() master.GetValue(101) = 5US))
+            master.ClosePort()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SendsWritesThenReadsThenAutoRefreshOneRequestAtATime()
         Using terminal As New PseudoTerminal()
             Dim master As KModbusSerial = OpenMaster(terminal)

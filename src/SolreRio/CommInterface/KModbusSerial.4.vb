@@ -114,7 +114,7 @@ Partial Public Class KModbusSerial
         ' Modbus serial addresses stop at 247; 0 (broadcast) passes this check.
         If SlaveAddress > 247 Then
             ReturnMe = -2
-        ElseIf (DataArraySize + 2) > 255 Then
+        ElseIf (DataArraySize + 2) > 256 Then
             ReturnMe = -1
         Else
             ' RequestArray is not resized here, so it must hold at least DataArraySize + 2 bytes.
@@ -205,8 +205,8 @@ Partial Public Class KModbusSerial
                 CType(DataArray(nAddress), Integer)), Byte)
 
             ' nAddress is a Byte, so at most 255 bytes can be summed before the increment
-            ' overflows; BuildRTURequestFrame passes at most 253 (address, function code and up to
-            ' 251 data bytes).
+            ' overflows; BuildRTURequestFrame passes at most 254 (address, function code and up to
+            ' 252 data bytes).
             nAddress += CType(1, Byte)
             'Shift CRC to the right 
             nCRCHi = CType((CType(nCRCLo, Integer) Xor _

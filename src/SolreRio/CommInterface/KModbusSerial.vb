@@ -185,6 +185,9 @@ CheckResponseTimeout:
 
 
 GetPendingRequests:
+        ' No reply is awaited here, so whatever is buffered (a late or repeated reply) is dropped
+        ' before it can be read as the start of the next reply.
+        PortObj.DiscardInBuffer()
         If FlgWriteRegistersRequested = True Then
 
             With RecentRequest
@@ -252,6 +255,9 @@ GetPendingRequests:
 
             Dim i As Int32 = WriteReqRangeStart - m_WriteRegOffsetStart
             Dim iEnd As Int32 = i + RegCntr
+            ' Held while packing, as for registers, so a concurrent writer cannot change the table
+            ' halfway through a frame.
+            WriteRegisterLock.WaitOne()
             For x As Int32 = 0 To incomingData - 1
                 LBA = &H0
                 For j As Integer = 0 To 7
@@ -264,6 +270,7 @@ GetPendingRequests:
                 RTUFramebytes(x + 7) = LBA
 
             Next
+            WriteRegisterLock.ReleaseMutex()
 
             With RecentRequest
                 .RequestType = __MBREQUESTTYPE.__WRITEMULTIPLECOILS
@@ -389,7 +396,8 @@ onExitProc:
             Try
                 ' Reads only when the whole expected reply is buffered. Zeroing
                 ' ExpectedResponseBytes afterwards stops the same request from being read twice.
-                ' Bytes arriving with no request outstanding stay in the buffer.
+                ' Bytes arriving with no request outstanding stay in the buffer until the tick
+                ' drops them before its next request.
                 If PortObj.BytesToRead >= RecentRequest.ExpectedResponseBytes And RecentRequest.ExpectedResponseBytes > 0 Then
                     ' Read can return fewer bytes than asked for. The actual count goes to
                     ' CheckResponse and bounds the coil decode.
@@ -408,7 +416,12 @@ onExitProc:
                 GoTo onExitLoop
             End Try
 PostPortRead:
-            Select Case Me.RecentRequest.RequestType
+            ' Nothing is outstanding once the reply is read. The type is cleared before the reply
+            ' is handled, since a tick may send the next request, with its own type, as soon as
+            ' FlgResponseProcessed is set below.
+            Dim ReplyType As __MBREQUESTTYPE = Me.RecentRequest.RequestType
+            Me.RecentRequest.RequestType = __MBREQUESTTYPE.__NOREQUEST
+            Select Case ReplyType
 
                 Case __MBREQUESTTYPE.__READMULTIPLEREGISTERS
                     If CheckResponse(RTUFrameBytes, incomingData) = True Then
@@ -466,9 +479,8 @@ PostPortRead:
             End Select
 
 
-            ' Marks nothing outstanding and resets the tick's timeout counter.
+            ' Resets the tick's timeout counter.
             If Me.FlgResponseProcessed = True Then
-                Me.RecentRequest.RequestType = __MBREQUESTTYPE.__NOREQUEST
                 PrevRequestPendingCntr = 0
             End If
 
