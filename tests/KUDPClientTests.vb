@@ -7,7 +7,7 @@ Imports SolreRio.IPInterface
 ''' The board is played by a UdpClient on 127.0.0.1; the client under test listens on a free port.
 ''' </summary>
 Public Class KUDPClientTests
-    Private Const Outputs As String = "KUDPSERVERDIN<,"
+    Private Const Outputs As String = "KUDPSERVERDUT<,"
 
     Private Function FreePort() As Integer
         Using probe As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
@@ -71,13 +71,13 @@ Public Class KUDPClientTests
     Public Sub BoardMessagesUpdateInputsGaugesAndTemperatures()
         Dim board As UdpClient = Nothing, port As Integer
         Dim client As KUDPClient = StartWithBoard(board, port)
-        Send(board, port, "DIN<1001000000000001>APG<1.5,-2.25,3,4,5,6,7,8,9>TMP<21.5,22,23,24,25>ENC<100,200>ADC<0.5,0.6>MOD<50,60>" & vbCr)
-        ' The tags are taken in turn, TMP after DIN and APG.
+        ' One datagram: an empty message, then two messages; the second one's TMP is taken last.
+        Send(board, port, vbCr & "DIN<1001000000000001>APG<1.5,-2.25,3,4,5,6,7,8,9>" & vbCr & "TMP<21.5,22,23,24,25>ENC<100,200>ADC<0.5,0.6>MOD<50,60>" & vbCr)
         Assert.True(WaitFor(Function() CSng(client.GetTemperatureValue(3)) = 24.0F))
-        Assert.Equal({True, False, False, True, False, True, False},
-                     {client.GetDigitalInput(1), client.GetDigitalInput(2), client.GetDigitalInput(3), client.GetDigitalInput(4), client.GetDigitalInput(15), client.GetDigitalInput(16), client.GetDigitalInput(17)})
-        Assert.Equal({1.5F, -2.25F, 8.0F, -1.0F}, {CSng(client.GetAPGValue(0)), CSng(client.GetAPGValue(1)), CSng(client.GetAPGValue(7)), CSng(client.GetAPGValue(8))})
-        Assert.Equal({21.5F, 22.0F, 24.0F, -1.0F}, {CSng(client.GetTemperatureValue(0)), CSng(client.GetTemperatureValue(1)), CSng(client.GetTemperatureValue(3)), CSng(client.GetTemperatureValue(4))})
+        Assert.Equal({False, True, False, False, True, False, True, False},
+                     {client.GetDigitalInput(0), client.GetDigitalInput(1), client.GetDigitalInput(2), client.GetDigitalInput(3), client.GetDigitalInput(4), client.GetDigitalInput(15), client.GetDigitalInput(16), client.GetDigitalInput(17)})
+        Assert.Equal({-1.0F, 1.5F, -2.25F, 8.0F, -1.0F}, {CSng(client.GetAPGValue(-1)), CSng(client.GetAPGValue(0)), CSng(client.GetAPGValue(1)), CSng(client.GetAPGValue(7)), CSng(client.GetAPGValue(8))})
+        Assert.Equal({-1.0F, 21.5F, 22.0F, 24.0F, -1.0F}, {CSng(client.GetTemperatureValue(-1)), CSng(client.GetTemperatureValue(0)), CSng(client.GetTemperatureValue(1)), CSng(client.GetTemperatureValue(3)), CSng(client.GetTemperatureValue(4))})
         client.StopServer()
         board.Dispose()
     End Sub
@@ -90,7 +90,7 @@ Public Class KUDPClientTests
         Assert.Equal(0, client.OperateDout(16, True))
         Assert.Equal(0, client.OperateDout(3, True))
         Assert.Equal(0, client.OperateDout(3, False))
-        Assert.Equal(1, client.OperateDout(28, True))
+        Assert.Equal({1, 1, 1, 1}, {client.OperateDout(0, True), client.OperateDout(17, True), client.OperateDout(27, True), client.OperateDout(28, True)})
         Dim expected As String = Outputs & "1000000000000001" & vbCr
         Dim text As String = Receive(board)
         While text <> expected

@@ -171,19 +171,19 @@ Public Class KUDPClient
             For i As Integer = StartDATA To NumbDoutChan - 1
                 spell = spell & StateDOUT(i).ToString
             Next
-            SendStringOnUDP(UDPServerConst & DINConst & SpellDelimiter & spell & EndOfMessageChar)
+            SendStringOnUDP(UDPServerConst & DOUTConst & SpellDelimiter & spell & EndOfMessageChar)
         End If
     End Sub
 
     ''' <summary>
     ''' Operates the state of the channel digital output state
     ''' </summary>
-    ''' <param name="ChannelNumber">A value between 0 and 27</param>
+    ''' <param name="ChannelNumber">A value between 1 and 16</param>
     ''' <param name="DesiredState">A value of TRUE and FALSE</param>
     ''' <returns>0 = No error, 1 = ChannelNumber not in Range</returns>
     ''' <remarks></remarks>
     Public Function OperateDout(ByVal ChannelNumber As Integer, ByVal DesiredState As Boolean) As Integer
-        If ChannelNumber < 0 Or ChannelNumber > 27 Then
+        If ChannelNumber < 1 Or ChannelNumber > NumbDoutChan Then
             OperateDout = 1 'Error number 1
         Else
             If DesiredState Then
@@ -203,7 +203,7 @@ Public Class KUDPClient
     ''' <returns>True = high logic level, False = low logic level</returns>
     ''' <remarks></remarks>
     Public Function GetDigitalInput(ByVal ChannelNumber As Integer) As Boolean
-        If ChannelNumber < 0 Or ChannelNumber > NumbDinChan Then
+        If ChannelNumber < 1 Or ChannelNumber > NumbDinChan Then
             GetDigitalInput = False
         Else
             GetDigitalInput = CBool(StateDIN(ChannelNumber - 1))
@@ -217,7 +217,7 @@ Public Class KUDPClient
     ''' <returns>The value of the analog input in volt</returns>
     ''' <remarks>If the channel number is out of range it returns -1</remarks>
     Public Function GetAPGValue(ByVal ChannelNumber As Short)
-        If (ChannelNumber >= 8) Then
+        If (ChannelNumber < 0 Or ChannelNumber >= 8) Then
             Return -1
         Else
             Dim result As Boolean = APGMutex.WaitOne()
@@ -234,7 +234,7 @@ Public Class KUDPClient
     ''' <returns>The value of the analog input in °C</returns>
     ''' <remarks>If the channel number is out of range it returns -1</remarks>
     Public Function GetTemperatureValue(ByVal ChannelNumber As Short)
-        If (ChannelNumber >= 4) Then
+        If (ChannelNumber < 0 Or ChannelNumber >= 4) Then
             Return -1
         Else
             Dim result As Boolean = TMPMutex.WaitOne()
@@ -270,10 +270,13 @@ Public Class KUDPClient
                 Dim indexOfChar As Short
                 Dim receiveBytes As [Byte]()
                 Try
-                    receiveBytes = udpConnection.Receive(RemoteIpEndPoint)
+                    'a buffer that still holds a whole message is handled before the next receive
+                    If GotString.IndexOf(EndOfMessageChar) < 0 Then
+                        receiveBytes = udpConnection.Receive(RemoteIpEndPoint)
 
-                    If receiveBytes.Count > 2 Then
-                        GotString &= Encoding.ASCII.GetString(receiveBytes)
+                        If receiveBytes.Count > 2 Then
+                            GotString &= Encoding.ASCII.GetString(receiveBytes)
+                        End If
                     End If
 
                 Catch exc As Exception
@@ -287,12 +290,13 @@ Public Class KUDPClient
                     indexOfChar = -1
                 End If
 
-                If indexOfChar > 0 Then
+                'an end of message at index 0 ends an empty message, which is removed too
+                If indexOfChar >= 0 Then
                     'obtain a message from the buffer
                     theSingleMessage = GotString.Substring(0, indexOfChar).Trim
                     'update the lastBuffer to remove the message picked off
-                    'in the most recent update 
-                    GotString = GotString.Substring(indexOfChar + 1, GotString.Length - indexOfChar - 1).Trim
+                    'in the most recent update, keeping the end of the next message
+                    GotString = GotString.Substring(indexOfChar + 1, GotString.Length - indexOfChar - 1).TrimStart
 
                     'now have a variable that can do what ever we want to do with it
                     'a finite state machine to process the message
