@@ -17,10 +17,11 @@ Friend Class IbrDeviceNative
     End Function
     ''' <summary>
     ''' The EntryPoint string must match the export name exactly, but the VB method name can be
-    ''' changed freely. No CharSet is set, so String arguments are marshalled as ANSI.
+    ''' changed freely. No CharSet is set, so String arguments are marshalled as ANSI. The library
+    ''' writes the name into the buffer of name, so the caller gives it the capacity to hold it.
     ''' </summary>
     <DllImport("IBR_DDK.DLL", EntryPoint:="Device_GetName")> _
-    Public Shared Function Device_GetName(ByVal deviceType As Integer, ByVal fileName As String, ByVal moduleNo As Integer, ByVal subChannel As Integer, ByVal port As Integer, ByVal name As String) As Integer
+    Public Shared Function Device_GetName(ByVal deviceType As Integer, ByVal fileName As String, ByVal moduleNo As Integer, ByVal subChannel As Integer, ByVal port As Integer, ByVal name As System.Text.StringBuilder) As Integer
     End Function
     <DllImport("IBR_DDK.DLL", EntryPoint:="Device_OpenSetup")> _
     Public Shared Function Device_OpenSetup(ByVal fileName As String) As Integer
@@ -136,10 +137,11 @@ Friend Class IbrDeviceNative
     Public Shared Function Device_Print(ByVal moduleNo As Integer, ByVal text As String) As Integer
     End Function
     ''' <summary>
-    ''' maxLength is a Byte, so it cannot exceed 255.
+    ''' maxLength is a Byte, so it cannot exceed 255. The text read is written into the buffer of
+    ''' text, which needs room for maxLength characters.
     ''' </summary>
     <DllImport("IBR_DDK.DLL", EntryPoint:="Device_Input")> _
-    Public Shared Function Device_Input(ByVal moduleNo As Integer, ByVal position As Long, ByVal maxLength As Byte, ByVal options As Long, ByVal text As String) As Integer
+    Public Shared Function Device_Input(ByVal moduleNo As Integer, ByVal position As Long, ByVal maxLength As Byte, ByVal options As Long, ByVal text As System.Text.StringBuilder) As Integer
     End Function
 
     ' Gage functions
