@@ -39,13 +39,14 @@ Public Class ClsDongDoAsciiTests
     End Sub
 
     <Fact>
-    Public Sub IgnoresFramesWithAnotherMarker()
+    Public Sub IgnoresAPartialFrameAndFramesWithAnotherMarker()
         Using terminal As New PseudoTerminal()
             Dim reader As New ClsDongDoAscii(LicenseFile)
             Assert.Equal(1, reader.OpenPort(terminal.PortName, 9600))
             Dim ignored As String = Frame(6, "11111", "11111", "11111", "11111", "11111", "11111", "11111", "11111", "11111")
             Dim valid As String = Frame(5, "00100", "00100", "00100", "00100", "00100", "00100", "00100", "00100")
-            WriteText(terminal.Device, ignored & valid)
+            ' Opened mid-stream, the port first reads the tail of a frame, ended by an early 0x83.
+            WriteText(terminal.Device, "00700 00800 " & ChrW(&H83) & ignored & valid)
             ' The reader takes one frame each time new data arrives, so more bytes let it reach the valid one.
             Assert.True(WaitFor(Function()
                                     WriteText(terminal.Device, vbLf)
@@ -53,22 +54,6 @@ Public Class ClsDongDoAsciiTests
                                 End Function))
             Assert.Equal(valid.Substring(0, valid.Length - 1), reader.GetLatestFullFrame())
             Assert.Equal({1.0F, 1.0F, 0.0F}, {reader.GetValue(0), reader.GetValue(14), reader.GetValue(16)})
-            reader.ClosePort()
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub DropsThePartialFrameOfAPortOpenedMidStream()
-        Using terminal As New PseudoTerminal()
-            Dim reader As New ClsDongDoAscii(LicenseFile)
-            Assert.Equal(1, reader.OpenPort(terminal.PortName, 9600))
-            Dim valid As String = Frame(5, "00100", "00200", "00300", "00400", "00500", "00600", "00700", "00800")
-            WriteText(terminal.Device, "00700 00800 " & ChrW(&H83) & valid)
-            Assert.True(WaitFor(Function()
-                                    WriteText(terminal.Device, vbLf)
-                                    Return reader.GetLatestFullFrame() <> ""
-                                End Function))
-            Assert.Equal(valid.Substring(0, valid.Length - 1), reader.GetLatestFullFrame())
             reader.ClosePort()
         End Using
     End Sub
