@@ -198,7 +198,7 @@ Namespace SolreRio.CommInterface
 
 #Region "CLASS METHODS AND PROPERTIES"
         Public Overrides Function ToString() As String
-            Return ("KINTERFACE")
+            Return (InterfaceName)
         End Function
 #Region "SERIAL IO STUFF"
         'THIS SHOULD TAKE IN A STRING OF THE PORT NAME, AND THE BAUD RATE
@@ -415,7 +415,7 @@ Namespace SolreRio.CommInterface
 
             'RELEASE AND RETURN
             EncoderMutex.ReleaseMutex()
-            Return (CLng(PeripheralEncoderValue))
+            Return (PeripheralEncoderValue)
 
         End Function
 
@@ -534,13 +534,13 @@ Namespace SolreRio.CommInterface
 
         'THE PURPOSE OF THIS METHOD IS TO PARSE THE RESPONSE STRING
         Public Sub GetResponseFrame(ByVal SrcFrame As String)
-            Dim slop As String = ""
-            Dim mynumthang As Integer
+            Dim CommandField As String = ""
+            Dim ResponseValue As Integer
             Dim CommandCode As __CMDCODE
 
             'CASE RESPONSE
-            Int32.TryParse(ExtractNextField(SrcFrame, slop), mynumthang)
-            If [Enum].TryParse(slop, CommandCode) Then
+            Int32.TryParse(ExtractNextField(SrcFrame, CommandField), ResponseValue)
+            If [Enum].TryParse(CommandField, CommandCode) Then
                 Select Case CommandCode
                     Case __CMDCODE.DATAREQ
                         LoadingBuffer = True
@@ -681,15 +681,15 @@ Namespace SolreRio.CommInterface
                     DataStream = DataStream.Substring(ByteCounter + 1, DataStream.Length - ByteCounter - 1).Trim 'THIS KEEPS THE REMAINING DATA AFTER THE TERMINATOR
 
                     '1. GET THE DIGITAL INPUT DATA
-                    parsedresponse = ExtractFromPacket(parsedvalue, "DIN<")
+                    parsedresponse = ExtractFromPacket(parsedvalue, DINTagStart)
                     GetDigitalIOData(parsedresponse)
 
                     '2. GET THE Footswitch Data
-                    parsedresponse = ExtractFromPacket(parsedvalue, "FSW<")
+                    parsedresponse = ExtractFromPacket(parsedvalue, FSTagStart)
                     GetFSData(parsedresponse)
 
                     '3. GET THE PROBE DATA
-                    parsedresponse = ExtractFromPacket(parsedvalue, "PRB<")
+                    parsedresponse = ExtractFromPacket(parsedvalue, ProbeTagStart)
                     GetProbeData(parsedresponse)
 
                     '4. GET THE CAPTURE BUFFER
@@ -697,19 +697,19 @@ Namespace SolreRio.CommInterface
                     GetCapturedDataFrame(parsedresponse)
 
                     '5. GET THE DATA VALUES OF THE ENCODER BOARDS AND PUT THEM IN ENCODER ARRAY
-                    parsedresponse = ExtractFromPacket(parsedvalue, "ENC<")
+                    parsedresponse = ExtractFromPacket(parsedvalue, EncoderTagStart)
                     GetEncoderCount(parsedresponse)
 
                     '6. GET THE APG VALUES
-                    parsedresponse = ExtractFromPacket(parsedvalue, "APG<")
+                    parsedresponse = ExtractFromPacket(parsedvalue, APGTagStart)
                     GetAirGaugeData(parsedresponse)
 
                     '7. GET THE TEMP VALUES
-                    parsedresponse = ExtractFromPacket(parsedvalue, "TMP<")
+                    parsedresponse = ExtractFromPacket(parsedvalue, TMPTagStart)
                     GetTempData(parsedresponse)
 
                     '8. GET THE ADC VALUES
-                    parsedresponse = ExtractFromPacket(parsedvalue, "ADC<")
+                    parsedresponse = ExtractFromPacket(parsedvalue, ADCTagStart)
                     GetADCData(parsedresponse)
 
                     '9. GET THE RESPONSE
@@ -748,9 +748,9 @@ Namespace SolreRio.CommInterface
             TagPosition = TagPosition + TagStart.Length
             'Get the rest of the frame and find the end tag
             Dim InStream As String = SrcFrame.Substring(TagPosition, SrcFrame.Length - TagPosition)
-            Dim InCritterPosition As Integer = InStream.IndexOf(NumberDataTagEnd)
-            If InCritterPosition > 0 Then
-                Return (InStream.Substring(0, InCritterPosition))
+            Dim TagEndPosition As Integer = InStream.IndexOf(NumberDataTagEnd)
+            If TagEndPosition > 0 Then
+                Return (InStream.Substring(0, TagEndPosition))
             End If
             Return (String.Empty)
         End Function
