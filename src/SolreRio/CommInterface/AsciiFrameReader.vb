@@ -137,7 +137,7 @@ Public Class AsciiFrameReader
                 .PortName = PortName
                 .BaudRate = BaudRate
                 .Parity = parity
-                .StopBits = 1
+                .StopBits = StopBits.One
                 .DataBits = 8
                 .ReadBufferSize = 1024
                 .WriteBufferSize = 1024
@@ -240,12 +240,11 @@ Public Class AsciiFrameReader
         If comPort.IsOpen Then
             Dim writethread As Threading.Thread
             writethread = New Threading.Thread(Sub()
-                                                    Dim retVal As Boolean
                                                     ' The mutex makes each write finish before the next
                                                     ' one starts among SendAsync threads, but the
                                                     ' threads may not run in the order they were
                                                     ' started.
-                                                    retVal = portWriteMutex.WaitOne
+                                                    portWriteMutex.WaitOne()
                                                     ' A port closed or lost meanwhile drops the
                                                     ' write, and the mutex is still released.
                                                     Try

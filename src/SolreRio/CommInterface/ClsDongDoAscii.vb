@@ -9,7 +9,7 @@ Public Class ClsDongDoAscii
     Private m_bIsPortOpen As Boolean
     Private m_ReadThread As Thread
     Private m_WaitMutex As Mutex
-    Private m_bHasQuestionMark As Integer
+    Private m_iEmptyReadCount As Integer
     Private m_sBuffer As String, m_sLatestFullFrame As String
     Private Const mc_iERROR_BUFFER_SIZE As Integer = 32
     Private m_fBuffer() As Single, m_iErrorCode As Short, m_iErrorBuffer() As Short
@@ -18,7 +18,7 @@ Public Class ClsDongDoAscii
         m_bIsConnected = False
         m_bIsPortOpen = False
         m_fBuffer = New Single(31) {}
-        m_iErrorBuffer = New Short(31) {}
+        m_iErrorBuffer = New Short(mc_iERROR_BUFFER_SIZE - 1) {}
         ' On a rejected license the constructor throws with the module key as the message, so no
         ' usable instance exists.
         If Not Device.Native.LicenseChecker.ValidateLicenseFile(LicenseFile, mc_sCOMM_MODULE_KEY) Then
@@ -46,8 +46,8 @@ Public Class ClsDongDoAscii
             With m_SerialPort
                 .PortName = PortName
                 .BaudRate = BaudRate
-                .Parity = 0
-                .StopBits = 1
+                .Parity = Parity.None
+                .StopBits = StopBits.One
                 .DataBits = 8
                 .ReadBufferSize = 4096
                 .Encoding = Text.Encoding.GetEncoding(1252)
@@ -58,7 +58,7 @@ Public Class ClsDongDoAscii
                 m_ReadThread.IsBackground = True
                 m_ReadThread.Start()
                 m_bIsConnected = True
-                m_bHasQuestionMark = 0
+                m_iEmptyReadCount = 0
                 m_SerialPort.Write(vbCrLf)
                 m_SerialPort.Write("ST" & vbCrLf) 'The DongDo module may already be "stucked" with a value. This value won't be updated if a multi-drop mode is already selected
             End With
@@ -99,7 +99,7 @@ Public Class ClsDongDoAscii
     End Function
     Private Sub ReadSerialPort()
         Dim sPartString As String, sFrame As String
-        Dim iStx2posAsStartCRLF As Short
+        Dim iStx2Pos As Short
         Do While (m_bIsPortOpen)
             Try
                 sPartString = m_SerialPort.ReadExisting()
@@ -109,26 +109,26 @@ Public Class ClsDongDoAscii
             End Try
             If (sPartString <> Nothing) Then
                 m_sBuffer &= sPartString
-                m_bHasQuestionMark = 0
+                m_iEmptyReadCount = 0
             Else
-                m_bHasQuestionMark += 1
-                If (m_bHasQuestionMark > 6) Then m_bHasQuestionMark = 0
+                m_iEmptyReadCount += 1
+                If (m_iEmptyReadCount > 6) Then m_iEmptyReadCount = 0
                 Thread.Sleep(1000)
                 Continue Do
             End If
-            iStx2posAsStartCRLF = m_sBuffer.IndexOf(Chr(&H83)) 'until the STX_2 char (0x83), eliminating the rest of the buffer until then
+            iStx2Pos = m_sBuffer.IndexOf(Chr(&H83)) 'until the STX_2 char (0x83), eliminating the rest of the buffer until then
             ' IndexOf returns -1 until a 0x83 has arrived, so the loop keeps buffering and waits
             ' 100 ms until a 0x83 shows up at index 51 or later. A 0x83 before index 51 ends a
             ' partial frame, e.g. when the port was opened mid-stream, which is dropped with it.
-            If (iStx2posAsStartCRLF < 51) Then
-                If (iStx2posAsStartCRLF >= 0) Then m_sBuffer = m_sBuffer.Substring(iStx2posAsStartCRLF + 1)
+            If (iStx2Pos < 51) Then
+                If (iStx2Pos >= 0) Then m_sBuffer = m_sBuffer.Substring(iStx2Pos + 1)
                 Thread.Sleep(100)
                 Continue Do
             End If
-            sFrame = m_sBuffer.Substring(0, iStx2posAsStartCRLF) 'read everything up to the STX2_pos
+            sFrame = m_sBuffer.Substring(0, iStx2Pos) 'read everything up to the STX2_pos
             ' The 0x83 itself is dropped. Everything after it stays buffered as the start of the
             ' next frame.
-            m_sBuffer = m_sBuffer.Substring(iStx2posAsStartCRLF + 1, m_sBuffer.Length - iStx2posAsStartCRLF - 1) 'retain everything after the STX2_pos
+            m_sBuffer = m_sBuffer.Substring(iStx2Pos + 1, m_sBuffer.Length - iStx2Pos - 1) 'retain everything after the STX2_pos
             If (sFrame <> Nothing) Then
                 If (sFrame.Length >= 50) Then
                     ' Only frames with character 0x05 at index 6 are stored and parsed. Any other
@@ -166,7 +166,7 @@ Public Class ClsDongDoAscii
         If Not m_SerialPort.IsOpen Then Exit Sub
         ' Each call starts its own thread. The mutex stops writes from interleaving, but commands
         ' sent close together may go out in any order.
-        Dim ThreadToSendI As New Thread(Sub()
+        Dim ThreadToSend As New Thread(Sub()
                                             m_WaitMutex.WaitOne()
                                             ' A port closed or lost meanwhile drops the write,
                                             ' and the mutex is still released.
@@ -176,8 +176,8 @@ Public Class ClsDongDoAscii
                                             End Try
                                             m_WaitMutex.ReleaseMutex()
                                         End Sub)
-        ThreadToSendI.IsBackground = True
-        ThreadToSendI.Start()
+        ThreadToSend.IsBackground = True
+        ThreadToSend.Start()
     End Sub
 End Class
 End Namespace

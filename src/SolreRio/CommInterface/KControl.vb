@@ -32,8 +32,8 @@ Namespace SolreRio.CommInterface
                 Try
                     .PortName = PortName
                     .BaudRate = BaudRate
-                    .Parity = 0
-                    .StopBits = 1
+                    .Parity = Parity.None
+                    .StopBits = StopBits.One
                     .DataBits = 8
                     .ReadBufferSize = 512
                     .WriteBufferSize = 512
