@@ -18,15 +18,15 @@ Public Class KUDPClient
     Private LicenseOK As Boolean
 
     Private Const ENCConst As String = "ENC<"
-    Private Const ENCA As Integer = 16
+    Private Const NumbENCChan As Integer = 16
     Private ENCData() As Long
     Private ENCMutex As Mutex
 
     Private Const DINConst As String = "DIN<"
     Private Const NumbDinChan As Integer = 16
-    Private PeakOrderBinaryOutput As Short
-    Private OrderBinaryOutput() As Short
-    Private IndexOB As Byte
+    Private ActiveDinCount As Short
+    Private DinUpdateSizes() As Short
+    Private IndexDinUpdate As Byte
     Private StateDIN() As Integer
 
     Private Const DOUTConst As String = "DUT<"
@@ -36,9 +36,9 @@ Public Class KUDPClient
     Private Const PRBConst As String = "PRB<"
     Private Const NumbPRBChan As Integer = 16
     Private ProbeData() As Single
-    Private PeakOrderProbe As Short
-    Private OrderProbe() As Short
-    Private IndexOP As Byte
+    Private ActiveProbeCount As Short
+    Private ProbeUpdateSizes() As Short
+    Private IndexProbeUpdate As Byte
     Private PRBMutex As Mutex
 
     Private Const APGConst As String = "APG<"
@@ -57,22 +57,22 @@ Public Class KUDPClient
     Private ADCMutex As Mutex
 
     Private Const NumberOfRecords As Integer = 4000
-    Private TempRecord(,) As Single
-    Private IndexData As Short
+    Private ProbeRecord(,) As Single
+    Private IndexRecord As Short
     Private RecordsAvailable As Boolean
 
     Private trdReceiveUDP As Thread
 
-    Private ContinueToSTIPSendData As Boolean
+    Private ContinueToReceiveData As Boolean
 
-    Private UDPServer As Boolean
+    Private RemoteEndPointReady As Boolean
 
     Private RemoteIpEndPoint As IPEndPoint
 
     'The udpClient
     Private udpConnection As UdpClient
 
-    Private GotString As String
+    Private ReceiveBuffer As String
 
     ' UDP setup
     Private PortNumberInt As Integer
@@ -82,12 +82,12 @@ Public Class KUDPClient
     Public Sub New(ByVal LicenseFile As String)
 
         'Let the new client declare some arrays
-        ReDim ENCData(ENCA)
-        ReDim OrderBinaryOutput(NumbDinChan)
+        ReDim ENCData(NumbENCChan)
+        ReDim DinUpdateSizes(NumbDinChan)
         ReDim StateDIN(NumbDinChan)
         ReDim StateDOUT(NumbDoutChan)
         ReDim ProbeData(NumbPRBChan)
-        ReDim OrderProbe(NumbPRBChan)
+        ReDim ProbeUpdateSizes(NumbPRBChan)
         ReDim AnalogPanelInput(NumbAPGChan)
         ReDim Temperature(NumbTMPChan)
         ReDim ModulationFrequency(3999)
@@ -110,7 +110,7 @@ Public Class KUDPClient
         For i As Integer = 0 To NumbDoutChan - 1
             StateDOUT(i) = 0
         Next
-        ReDim TempRecord(NumbPRBChan, NumberOfRecords - 1)
+        ReDim ProbeRecord(NumbPRBChan, NumberOfRecords - 1)
         BaseTimer = New System.Timers.Timer
         With BaseTimer
             .Interval = 500
@@ -133,10 +133,10 @@ Public Class KUDPClient
         udpConnection.Client.Bind(New IPEndPoint(IPAddress.Any, PortNumberInt))
 
 
-        GotString = String.Empty
+        ReceiveBuffer = String.Empty
 
-        UDPServer = False
-        ContinueToSTIPSendData = True
+        RemoteEndPointReady = False
+        ContinueToReceiveData = True
         trdReceiveUDP = New Thread(AddressOf DataAvailable)
         trdReceiveUDP.IsBackground = True
         trdReceiveUDP.Start()
@@ -147,26 +147,26 @@ Public Class KUDPClient
 
 
     Public Sub StopServer()
-        ContinueToSTIPSendData = False
+        ContinueToReceiveData = False
         ' End monitor thread
         BaseTimer.Dispose()
 
         udpConnection.Close()
     End Sub
     Public Sub SendStringOnUDP(ByVal String2Send As String)
-        If UDPServer Then
+        If RemoteEndPointReady Then
             Dim SendBuffer() As Byte
             SendBuffer = Encoding.ASCII.GetBytes(String2Send)
             Try
-                Dim bs2R As Integer = udpConnection.Send(SendBuffer, String2Send.Length, RemoteIpEndPoint)
+                udpConnection.Send(SendBuffer, String2Send.Length, RemoteIpEndPoint)
             Catch exc As Exception
-                UDPServer = False
+                RemoteEndPointReady = False
             End Try
         End If
     End Sub
 
     Private Sub TimerEvent(ByVal source As Object, ByVal e As ElapsedEventArgs) Handles BaseTimer.Elapsed
-        If UDPServer Then
+        If RemoteEndPointReady Then
             Dim spell As String = ""
             For i As Integer = StartDATA To NumbDoutChan - 1
                 spell = spell & StateDOUT(i).ToString
@@ -220,7 +220,7 @@ Public Class KUDPClient
         If (ChannelNumber < 0 Or ChannelNumber >= 8) Then
             Return -1
         Else
-            Dim result As Boolean = APGMutex.WaitOne()
+            APGMutex.WaitOne()
             Dim output As Single = AnalogPanelInput(ChannelNumber)
             APGMutex.ReleaseMutex()
             Return output
@@ -234,10 +234,10 @@ Public Class KUDPClient
     ''' <returns>The value of the analog input in °C</returns>
     ''' <remarks>If the channel number is out of range it returns -1</remarks>
     Public Function GetTemperatureValue(ByVal ChannelNumber As Short)
-        If (ChannelNumber < 0 Or ChannelNumber >= 4) Then
+        If (ChannelNumber < 0 Or ChannelNumber >= NumbTMPChan) Then
             Return -1
         Else
-            Dim result As Boolean = TMPMutex.WaitOne()
+            TMPMutex.WaitOne()
             Dim output As Single = Temperature(ChannelNumber)
             TMPMutex.ReleaseMutex()
             Return output
@@ -256,11 +256,11 @@ Public Class KUDPClient
     End Sub
 
     Private Sub DataAvailable()
-        While ContinueToSTIPSendData
-            If Not UDPServer Then
+        While ContinueToReceiveData
+            If Not RemoteEndPointReady Then
                 Try
                     RemoteIpEndPoint = New IPEndPoint(IPAddress.Any, PortNumberInt)
-                    UDPServer = True
+                    RemoteEndPointReady = True
                 Catch exc As Exception
                     Thread.Sleep(1000)
                 End Try
@@ -271,21 +271,21 @@ Public Class KUDPClient
                 Dim receiveBytes As [Byte]()
                 Try
                     'a buffer that still holds a whole message is handled before the next receive
-                    If GotString.IndexOf(EndOfMessageChar) < 0 Then
+                    If ReceiveBuffer.IndexOf(EndOfMessageChar) < 0 Then
                         receiveBytes = udpConnection.Receive(RemoteIpEndPoint)
 
                         If receiveBytes.Count > 2 Then
-                            GotString &= Encoding.ASCII.GetString(receiveBytes)
+                            ReceiveBuffer &= Encoding.ASCII.GetString(receiveBytes)
                         End If
                     End If
 
                 Catch exc As Exception
-                    UDPServer = True
+                    RemoteEndPointReady = True
                     Continue While
                 End Try
 
-                If GotString <> Nothing Then 'determine whether or not the lastBuffer is empty
-                    indexOfChar = GotString.IndexOf(EndOfMessageChar)
+                If ReceiveBuffer <> Nothing Then 'determine whether or not the buffer is empty
+                    indexOfChar = ReceiveBuffer.IndexOf(EndOfMessageChar)
                 Else
                     indexOfChar = -1
                 End If
@@ -293,10 +293,10 @@ Public Class KUDPClient
                 'an end of message at index 0 ends an empty message, which is removed too
                 If indexOfChar >= 0 Then
                     'obtain a message from the buffer
-                    theSingleMessage = GotString.Substring(0, indexOfChar).Trim
-                    'update the lastBuffer to remove the message picked off
+                    theSingleMessage = ReceiveBuffer.Substring(0, indexOfChar).Trim
+                    'update the buffer to remove the message picked off
                     'in the most recent update, keeping the end of the next message
-                    GotString = GotString.Substring(indexOfChar + 1, GotString.Length - indexOfChar - 1).TrimStart
+                    ReceiveBuffer = ReceiveBuffer.Substring(indexOfChar + 1, ReceiveBuffer.Length - indexOfChar - 1).TrimStart
 
                     'now have a variable that can do what ever we want to do with it
                     'a finite state machine to process the message
@@ -328,13 +328,13 @@ Public Class KUDPClient
     End Sub
 
     'removes header from a message
-    Private Function CommandPart(ByRef IM As String, ByVal Header As String) As String
+    Private Function CommandPart(ByRef theMessage As String, ByVal Header As String) As String
 
-        'removes given header from the IM and returns just the body
+        'removes given header from the message and returns just the body
         Dim indexOfMark As Integer
 
         'the index of where the given header first appears
-        indexOfMark = IM.IndexOf(Header)
+        indexOfMark = theMessage.IndexOf(Header)
 
         'is the given label present?......
         '>= 0 means a label is present
@@ -346,7 +346,7 @@ Public Class KUDPClient
             Dim indexOfEnd As Integer
             Dim restOfMessage As String
             'get the rest of the message
-            restOfMessage = IM.Substring(indexOfMark, IM.Length - indexOfMark)
+            restOfMessage = theMessage.Substring(indexOfMark, theMessage.Length - indexOfMark)
             indexOfEnd = restOfMessage.IndexOf(EndOfSpell)
             If indexOfEnd > 0 Then 'both beginning and end token present
                 'return everything in between
@@ -370,13 +370,13 @@ Public Class KUDPClient
                     StateDIN(i) = digitValue
                 End If
             Next
-            OrderBinaryOutput(IndexOB) = CShort(Math.Min(theDIN.Length, CInt(Short.MaxValue)))
-            IndexOB = IndexOB + 1
-            If IndexOB >= OrderBinaryOutput.Length - 1 Then
-                IndexOB = 0
+            DinUpdateSizes(IndexDinUpdate) = CShort(Math.Min(theDIN.Length, Short.MaxValue))
+            IndexDinUpdate = IndexDinUpdate + 1
+            If IndexDinUpdate >= DinUpdateSizes.Length - 1 Then
+                IndexDinUpdate = 0
             End If
-            If (OrderBinaryOutput(BasicPeakOrd) = OrderBinaryOutput(BasicPeakOrd - 1)) And (OrderBinaryOutput(BasicPeakOrd) = OrderBinaryOutput(BasicPeakOrd + 1)) Then
-                PeakOrderBinaryOutput = OrderBinaryOutput(BasicPeakOrd)
+            If (DinUpdateSizes(BasicPeakOrd) = DinUpdateSizes(BasicPeakOrd - 1)) And (DinUpdateSizes(BasicPeakOrd) = DinUpdateSizes(BasicPeakOrd + 1)) Then
+                ActiveDinCount = DinUpdateSizes(BasicPeakOrd)
             End If
         End If
     End Sub
@@ -386,19 +386,19 @@ Public Class KUDPClient
             'skip
         Else
             Dim theCount As Integer = 0
-            Dim theSingleByte As String = ""
+            Dim theSingleValue As String = ""
             'lock the resource
             ENCMutex.WaitOne()
             'take the whole string and put it out one byte at a time
             While theData <> Nothing
                 'pick off the single commands one at a time
-                theData = TakeNextByteFromMessage(theData, theSingleByte)
+                theData = TakeNextValueFromMessage(theData, theSingleValue)
                 'determine the incoming value
-                If IsNumeric(theSingleByte) Then
-                    ENCData(theCount) = CLng(theSingleByte)
+                If IsNumeric(theSingleValue) Then
+                    ENCData(theCount) = CLng(theSingleValue)
                 End If
                 theCount = theCount + 1
-                If theCount >= ENCA Then
+                If theCount >= NumbENCChan Then
                     Exit While
                 End If
             End While
@@ -407,31 +407,31 @@ Public Class KUDPClient
         End If
     End Sub
     'pick of the next label of the string
-    'returns updated string and out byte.
-    Private Function TakeNextByteFromMessage(ByVal theData As String, ByRef SingleByte As String) As String
+    'returns updated string and out value.
+    Private Function TakeNextValueFromMessage(ByVal theData As String, ByRef SingleValue As String) As String
 
-        Dim intCount As Short
+        Dim indexOfDelimiter As Short
 
         If theData = Nothing Then
             'string was empty
-            SingleByte = Nothing
-            TakeNextByteFromMessage = String.Empty
+            SingleValue = Nothing
+            TakeNextValueFromMessage = String.Empty
         Else 'have something
             If theData.Trim = Nothing Then
-                SingleByte = Nothing
-                TakeNextByteFromMessage = String.Empty
+                SingleValue = Nothing
+                TakeNextValueFromMessage = String.Empty
             Else 'have significant data
                 'string can be broken!
 
-                intCount = CShort(theData.IndexOf(SpellDelimiterChar))
+                indexOfDelimiter = CShort(theData.IndexOf(SpellDelimiterChar))
 
-                If intCount < 0 Then
+                If indexOfDelimiter < 0 Then
 
-                    SingleByte = theData
-                    TakeNextByteFromMessage = String.Empty
+                    SingleValue = theData
+                    TakeNextValueFromMessage = String.Empty
                 Else
-                    SingleByte = theData.Substring(0, intCount)
-                    TakeNextByteFromMessage = theData.Substring(intCount + 1, theData.Length - intCount - 1)
+                    SingleValue = theData.Substring(0, indexOfDelimiter)
+                    TakeNextValueFromMessage = theData.Substring(indexOfDelimiter + 1, theData.Length - indexOfDelimiter - 1)
                 End If
             End If
 
@@ -446,11 +446,11 @@ Public Class KUDPClient
             Dim theCount As Integer = 0
             Dim theSingleAPG As String = ""
             'lock the resource
-            Dim result As Boolean = APGMutex.WaitOne()
+            APGMutex.WaitOne()
             'take the whole string and put it out one APG at a time
             While theAPG <> Nothing
                 'pick off the single apg commands one at a time
-                theAPG = TakeNextByteFromMessage(theAPG, theSingleAPG)
+                theAPG = TakeNextValueFromMessage(theAPG, theSingleAPG)
                 'determine the incoming value
                 If IsNumeric(theSingleAPG) Then
                     AnalogPanelInput(theCount) = CSng(theSingleAPG)
@@ -471,17 +471,17 @@ Public Class KUDPClient
             Dim theCount As Integer = 0
             Dim theSingleTMP As String = ""
             'lock the resource
-            Dim result As Boolean = TMPMutex.WaitOne()
+            TMPMutex.WaitOne()
             'take the whole string and put it out one TMP at a time
             While theTMP <> Nothing
                 'pick off the single temp commands one at a time
-                theTMP = TakeNextByteFromMessage(theTMP, theSingleTMP)
+                theTMP = TakeNextValueFromMessage(theTMP, theSingleTMP)
                 'determine the incoming value
                 If IsNumeric(theSingleTMP) Then
                     Temperature(theCount) = CSng(theSingleTMP)
                 End If
                 theCount = theCount + 1
-                If theCount >= 4 Then
+                If theCount >= NumbTMPChan Then
                     Exit While
                 End If
             End While
@@ -496,11 +496,11 @@ Public Class KUDPClient
             Dim theCount As Integer = 0
             Dim theSingleADC As String = ""
             'lock the resource
-            Dim result As Boolean = ADCMutex.WaitOne()
+            ADCMutex.WaitOne()
             'take the whole string and put it out one ADC at a time
             While theADC <> Nothing
                 'pick off the single ADC commands one at a time
-                theADC = TakeNextByteFromMessage(theADC, theSingleADC)
+                theADC = TakeNextValueFromMessage(theADC, theSingleADC)
                 'determine the incoming value
                 If IsNumeric(theSingleADC) Then
                     ModulationFrequency(theCount) = CSng(theSingleADC)
@@ -525,7 +525,7 @@ Public Class KUDPClient
             'take the whole string and put it out one value at a time
             While theADC <> Nothing
                 'pick off the single commands one at a time
-                theADC = TakeNextByteFromMessage(theADC, theSingleADC)
+                theADC = TakeNextValueFromMessage(theADC, theSingleADC)
                 'determine the incoming value
                 If IsNumeric(theSingleADC) Then
                     ProbeData(theCount) = CSng(theSingleADC)
@@ -535,25 +535,24 @@ Public Class KUDPClient
                     Exit While
                 End If
             End While
-            OrderProbe(IndexOP) = CShort(theCount)
-            IndexOP = IndexOP + 1
-            If IndexOP >= OrderProbe.Length - 1 Then
-                IndexOP = 0
+            ProbeUpdateSizes(IndexProbeUpdate) = CShort(theCount)
+            IndexProbeUpdate = IndexProbeUpdate + 1
+            If IndexProbeUpdate >= ProbeUpdateSizes.Length - 1 Then
+                IndexProbeUpdate = 0
             End If
-            If (OrderProbe(BasicPeakOrd) = OrderProbe(BasicPeakOrd - 1)) And (OrderProbe(BasicPeakOrd) = OrderProbe(BasicPeakOrd + 1)) Then
-                PeakOrderProbe = OrderProbe(BasicPeakOrd)
+            If (ProbeUpdateSizes(BasicPeakOrd) = ProbeUpdateSizes(BasicPeakOrd - 1)) And (ProbeUpdateSizes(BasicPeakOrd) = ProbeUpdateSizes(BasicPeakOrd + 1)) Then
+                ActiveProbeCount = ProbeUpdateSizes(BasicPeakOrd)
             End If
             PRBMutex.ReleaseMutex()
             If RecordsAvailable Then
                 For i As Short = 0 To theCount - 1
-                    TempRecord(i, IndexData) = ProbeData(i)
+                    ProbeRecord(i, IndexRecord) = ProbeData(i)
                 Next
-                Dim lenM1 As Short = theCount
-                For i As Short = lenM1 To PeakOrderProbe - 1
-                    TempRecord(i, IndexData) = ProbeData(i)
+                For i As Short = theCount To ActiveProbeCount - 1
+                    ProbeRecord(i, IndexRecord) = ProbeData(i)
                 Next
-                IndexData = IndexData + 1
-                If IndexData >= 4000 Then
+                IndexRecord = IndexRecord + 1
+                If IndexRecord >= NumberOfRecords Then
                     RecordsAvailable = False
                 End If
             End If
