@@ -14,7 +14,7 @@ Namespace SolreRio.CommInterface
         Private ProbeValue As Double
         Private LastProbeValues As New Dictionary(Of Int16, Double)
         Private LicenseKey As String
-        Private IBRLang As IBRLanguage = 1
+        Private IBRLang As IBRLanguage = IBRLanguage.English
 
         ' Constructor
         Public Sub New(ByVal LicenseFile As String, Optional ByVal Language As IBRLanguage = CommInterface.IBRLanguage.English)
@@ -56,7 +56,7 @@ Namespace SolreRio.CommInterface
                 ' DeInit runs before every Setup or Init call.
                 IbrDeviceNative.Device_DeInit()
 
-                Dim ret As Integer = IbrDeviceNative.Device_Setup(CInt(IBRLang), LicenseKey, parentWindowHandle, "")
+                IbrDeviceNative.Device_Setup(CInt(IBRLang), LicenseKey, parentWindowHandle, "")
             Catch ex As Exception
                 ' A bare Throw keeps the original stack trace.
                 Throw
@@ -70,7 +70,7 @@ Namespace SolreRio.CommInterface
             Try
                 IbrDeviceNative.Device_DeInit()
 
-                Dim ret As Integer = IbrDeviceNative.Device_Init(CInt(IBRLang), LicenseKey, parentWindowHandle, parentWindowHandle)
+                IbrDeviceNative.Device_Init(CInt(IBRLang), LicenseKey, parentWindowHandle, parentWindowHandle)
             Catch ex As Exception
                 Throw
             End Try
@@ -99,7 +99,7 @@ Namespace SolreRio.CommInterface
 
         Public Sub ZeroSetting(ByVal parentWindowHandle As IntPtr)
             ' This call has no license check.
-            Dim ret As Integer = IbrDeviceNative.Device_Win_MechAdj(0, parentWindowHandle, "")
+            IbrDeviceNative.Device_Win_MechAdj(0, parentWindowHandle, "")
         End Sub
 
     End Class
