@@ -158,7 +158,7 @@ Partial Public Class KModbusSerial
         Dim UnitModBusData(2000) As Byte, RTURequestCount As Int32
 
         Dim RTUFramebytes(2000) As Byte
-        Dim incomingData As Int16
+        Dim RequestDataSize As Int16
 
         '      this is required for the data to be entered in the write registers...
         Dim LBA As Byte, HBA As Byte
@@ -199,7 +199,7 @@ GetPendingRequests:
                 .DestinationRegCount = WriteReqRangeEnd - WriteReqRangeStart + 1
                 ' Frame length counts from index 0: seven header bytes plus two per register.
                 ' Example: 4 registers give 8 data bytes and a length of 15.
-                incomingData = (.DestinationRegCount * 2) + 7
+                RequestDataSize = (.DestinationRegCount * 2) + 7
             End With
 
             Convert_Int_To_bytes(WriteReqRangeStart, LBA, HBA)
@@ -223,7 +223,7 @@ GetPendingRequests:
                 i += 2
             Next
             WriteRegisterLock.ReleaseMutex()
-            RTURequestCount = BuildRTURequestFrame(m_RTUAddress, __MBFUNCCODES.__WriteMultipleRegisters, RTUFramebytes, incomingData, UnitModBusData)
+            RTURequestCount = BuildRTURequestFrame(m_RTUAddress, __MBFUNCCODES.__WriteMultipleRegisters, RTUFramebytes, RequestDataSize, UnitModBusData)
             ' Cleared before the request goes out, so that a quick reply is not processed first.
             FlgResponseProcessed = False
             If RTURequestCount > 0 Then
@@ -238,27 +238,27 @@ GetPendingRequests:
 
         If FlgWriteCoilsRequested = True Then
             'initially write multiple coil...
-            Dim RegCntr As Integer = WriteReqRangeEnd - WriteReqRangeStart + 1
+            Dim CoilCount As Integer = WriteReqRangeEnd - WriteReqRangeStart + 1
             ' VB "/" gives a fractional result that is rounded on assignment, so the next line
             ' bumps it when rounding went down. Either way this is ceiling(coils / 8). Example: 10
             ' coils give 1.25, rounded to 1, bumped to 2; 12 coils give 1.5, rounded to 2, kept.
-            incomingData = RegCntr / 8
-            If incomingData * 8 < RegCntr Then incomingData += 1
+            RequestDataSize = CoilCount / 8
+            If RequestDataSize * 8 < CoilCount Then RequestDataSize += 1
 
             Convert_Int_To_bytes(WriteReqRangeStart, LBA, HBA)
             RTUFramebytes(2) = LBA  'this is Start addr
             RTUFramebytes(3) = HBA  '0 
-            Convert_Int_To_bytes(RegCntr, LBA, HBA)
+            Convert_Int_To_bytes(CoilCount, LBA, HBA)
             RTUFramebytes(4) = LBA  'no of regs 0x04 to 0x07
             RTUFramebytes(5) = HBA  '0
-            RTUFramebytes(6) = incomingData '  8 bytes follow...eg of 0026 0004 08 [start addr], [1 2 3 4] regs
+            RTUFramebytes(6) = RequestDataSize '  8 bytes follow...eg of 0026 0004 08 [start addr], [1 2 3 4] regs
 
             Dim i As Int32 = WriteReqRangeStart - m_WriteRegOffsetStart
-            Dim iEnd As Int32 = i + RegCntr
+            Dim iEnd As Int32 = i + CoilCount
             ' Held while packing, as for registers, so a concurrent writer cannot change the table
             ' halfway through a frame.
             WriteRegisterLock.WaitOne()
-            For x As Int32 = 0 To incomingData - 1
+            For x As Int32 = 0 To RequestDataSize - 1
                 LBA = &H0
                 For j As Integer = 0 To 7
 
@@ -280,7 +280,7 @@ GetPendingRequests:
             End With
 
             ' Length is seven header bytes plus the packed coil bytes.
-            RTURequestCount = BuildRTURequestFrame(m_RTUAddress, __MBFUNCCODES.__WriteMultipleCoils, RTUFramebytes, 7 + incomingData, UnitModBusData)
+            RTURequestCount = BuildRTURequestFrame(m_RTUAddress, __MBFUNCCODES.__WriteMultipleCoils, RTUFramebytes, 7 + RequestDataSize, UnitModBusData)
             FlgResponseProcessed = False
             PortObj.Write(UnitModBusData, 0, RTURequestCount)
             PrevRequestPendingCntr = 0
@@ -389,7 +389,7 @@ onExitProc:
 
     Private Sub ProcessResponse()
         Dim RTUFrameBytes() As Byte = (New Byte(2000) {})
-        Static ConfigStatus As Int16 = 0
+        Static IdlePassCount As Int16 = 0
         Dim incomingData As Int16
 
         Do While IsRunning 'read valid read request.. remove invalid reads...
@@ -404,8 +404,8 @@ onExitProc:
                     incomingData = PortObj.Read(RTUFrameBytes, 0, RecentRequest.ExpectedResponseBytes)
                     RecentRequest.ExpectedResponseBytes = 0
                 Else
-                    ConfigStatus = ConfigStatus + 1
-                    If ConfigStatus > 10000 Then ConfigStatus = 0
+                    IdlePassCount = IdlePassCount + 1
+                    If IdlePassCount > 10000 Then IdlePassCount = 0
                     Thread.Sleep(10)
                     GoTo onExitLoop
                 End If
